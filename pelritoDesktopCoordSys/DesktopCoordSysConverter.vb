@@ -1,0 +1,2 @@
+Public Class DesktopCoordSysConverter
+End Class

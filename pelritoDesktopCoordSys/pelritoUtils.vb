@@ -1,0 +1,2 @@
+Public Module pelritoUtils
+End Module

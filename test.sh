@@ -1,0 +1,17 @@
+#!/usr/bin/env bash
+# The one command: installs what the machine lacks, starts the test servers, builds everything, runs all tests.
+set -eu
+cd "$(dirname "$0")"
+PKGS="mono-complete libgdiplus xvfb xauth postgresql postgis libsqlite3-mod-spatialite python3-pyftpdlib gcc"
+need=""
+for p in $PKGS; do dpkg -s "$p" >/dev/null 2>&1 || need="$need $p"; done
+if [ -n "$need" ]; then
+  apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $need >/dev/null
+fi
+bash services.sh start
+trap 'bash services.sh stop' EXIT
+dotnet build GisSuite.slnx -v q -nologo
+export MONO_IOMAP=all
+TESTHOME=$(mktemp -d)
+HOME="$TESTHOME" NUGET_PACKAGES="${NUGET_PACKAGES:-$HOME/.nuget/packages}" DOTNET_CLI_HOME="$HOME" \
+  xvfb-run -a dotnet test GisSuite.slnx --no-build -nologo
