@@ -13,5 +13,6 @@ trap 'bash services.sh stop' EXIT
 dotnet build GisSuite.slnx -v q -nologo
 export MONO_IOMAP=all
 TESTHOME=$(mktemp -d)
-HOME="$TESTHOME" NUGET_PACKAGES="${NUGET_PACKAGES:-$HOME/.nuget/packages}" DOTNET_CLI_HOME="$HOME" \
-  xvfb-run -a dotnet test GisSuite.slnx --no-build -nologo
+export NUGET_PACKAGES="${NUGET_PACKAGES:-$HOME/.nuget/packages}"
+HOME="$TESTHOME" DOTNET_CLI_HOME="$HOME" \
+  xvfb-run -a -s "-screen 0 1280x1024x24" dotnet test GisSuite.slnx --no-build -nologo -m:1
