@@ -298,6 +298,83 @@ namespace WorkflowSample
             return true;
         }
 
+        private DiffCorr.BaseProvider SelectBaseProviderForSingleBaseProcessing(DiffCorr.tgaCorrectProcessingMethod sProcessing, double latitude, double longitude)
+        {
+            this.printMessage("Selecting the nearest base provider to " + latitude + ", " + longitude + "\r\n");
+
+            DiffCorr.BaseProviderManager baseProviderManager = new DiffCorr.BaseProviderManager();
+            baseProviderManager.OnLog += new DiffCorr.LogEventHandler(BaseProviderManager_OnLog);
+            baseProviderManager.OnProgress += new DiffCorr.ProgressEventHandler(BaseProviderManager_OnProgress);
+
+            return baseProviderManager.SelectNearestProvider(sProcessing, latitude, longitude);
+        }
+
+        private DiffCorr.BaseProviderGroup SelectBaseProviderForMultiBaseProcessing(DiffCorr.tgaCorrectProcessingMethod sProcessing, double latitude, double longitude)
+        {
+            this.printMessage("Selecting the nearest base providers to " + latitude + ", " + longitude + "\r\n");
+
+            DiffCorr.BaseProviderManager baseProviderManager = new DiffCorr.BaseProviderManager();
+            baseProviderManager.OnLog += new DiffCorr.LogEventHandler(BaseProviderManager_OnLog);
+            baseProviderManager.OnProgress += new DiffCorr.ProgressEventHandler(BaseProviderManager_OnProgress);
+
+            // Up to three providers make the group.
+            return baseProviderManager.SelectNearestProviderGroup(sProcessing, latitude, longitude, 3);
+        }
+
+        private DiffCorr.BaseDataSet InternetSearchForSingleBaseProcessing(DiffCorr.BaseProvider baseProvider, DiffCorr.SessionSegmentSet sessionSegmentSet, string baseFolder)
+        {
+            this.printMessage("Searching for base data from " + baseProvider.Properties.GetProperty("Name") + "\r\n");
+
+            DiffCorr.BaseDataManager baseDataManager = new DiffCorr.BaseDataManager();
+            baseDataManager.OnLog += new DiffCorr.LogEventHandler(BaseDataManager_OnLog);
+            baseDataManager.OnProgress += new DiffCorr.ProgressEventHandler(BaseDataManager_OnProgress);
+
+            return baseDataManager.DownloadBaseData(baseProvider, sessionSegmentSet, baseFolder);
+        }
+
+        private DiffCorr.MultiBaseProviderData InternetSearchForMultiBaseProcessing(DiffCorr.BaseProviderGroup baseProviderGroup, DiffCorr.SessionSegmentSet sessionSegmentSet, string baseFolder)
+        {
+            this.printMessage("Searching for base data from " + baseProviderGroup.Providers.Count + " base providers\r\n");
+
+            DiffCorr.BaseDataManager baseDataManager = new DiffCorr.BaseDataManager();
+            baseDataManager.OnLog += new DiffCorr.LogEventHandler(BaseDataManager_OnLog);
+            baseDataManager.OnProgress += new DiffCorr.ProgressEventHandler(BaseDataManager_OnProgress);
+
+            return baseDataManager.DownloadBaseData(baseProviderGroup, sessionSegmentSet, baseFolder);
+        }
+
+        private void CorrectForSingleBaseProcessing(DiffCorr.BaseProvider baseProvider, DiffCorr.SessionSegmentSet sessionSegmentSet, DiffCorr.BaseDataSet baseDataSet, DiffCorr.tgaCorrectProcessingMethod sProcessing, string correctedFolder)
+        {
+            this.printMessage("Correcting " + sessionSegmentSet.Count + " segment(s) against " + baseProvider.Properties.GetProperty("Name") + "\r\n");
+
+            DiffCorr.CorrectProcessor correctProcessor = new DiffCorr.CorrectProcessor();
+            correctProcessor.OnLog += new DiffCorr.LogEventHandler(CorrectProcessor_OnLog);
+            correctProcessor.OnProgress += new DiffCorr.ProgressEventHandler(CorrectProcessor_OnProgress);
+
+            correctProcessor.Correct(baseProvider, baseDataSet, sessionSegmentSet, sProcessing, correctedFolder);
+        }
+
+        private void CorrectForMultiBaseProcessing(DiffCorr.BaseProviderGroup baseProviderGroup, DiffCorr.SessionSegmentSet sessionSegmentSet, DiffCorr.MultiBaseProviderData multiBaseProviderData, DiffCorr.tgaCorrectProcessingMethod sProcessing, string correctedFolder)
+        {
+            this.printMessage("Correcting " + sessionSegmentSet.Count + " segment(s) against " + baseProviderGroup.Providers.Count + " base providers\r\n");
+
+            DiffCorr.CorrectProcessor correctProcessor = new DiffCorr.CorrectProcessor();
+            correctProcessor.OnLog += new DiffCorr.LogEventHandler(CorrectProcessor_OnLog);
+            correctProcessor.OnProgress += new DiffCorr.ProgressEventHandler(CorrectProcessor_OnProgress);
+
+            correctProcessor.Correct(baseProviderGroup, multiBaseProviderData, sessionSegmentSet, sProcessing, correctedFolder);
+        }
+
+        private void ExportCorrectedFilesAsASCIIfiles(TrimblePFOExport.Export export, string exportedFolder)
+        {
+            export.Log += new TrimblePFOExport.LogEventHandler(ExportLog);
+            export.Progress += new TrimblePFOExport.ProgressEventHandler(ExportProgress);
+            export.ProcessingComplete += new TrimblePFOExport.ProcessingCompleteEventHandler(ExportProcessingComplete);
+
+            export.SetOutputFolder(exportedFolder);
+            export.ExportASCII();
+        }
+
 
         private bool AddCorrectedFilesToExporter(TrimblePFOExport.Export export,  string[] filePath )
         {

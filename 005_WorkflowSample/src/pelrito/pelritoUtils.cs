@@ -2,7 +2,7 @@ using System.IO;
 
 namespace pelrito
 {
-    class pelritoUtils
+    public class pelritoUtils
     {
 
         /// <summary>
