@@ -54,6 +54,7 @@ Public Class frmSourceManager
             Case 3
                 'PostGIS
                 groupPostGIS.Visible = True
+                lnkTest.Enabled = True
                 txtFOIDfield.Text = "FOID"
                 txtGEOMfields.Enabled = True
                 Label9.Text = "(eg mySchema.tree)"
@@ -64,7 +65,7 @@ Public Class frmSourceManager
         Dim sFile As String
         Dim sSQLconnectionSED As String 'SQL example connection details
         Dim sSQLexampleConnection As String
-        sFile = pelritoUtils.GetMyDaldarixDesktopDataFolder() + "\K-Sources.txt"
+        sFile = pelritoUtils.GetMyDaldarixDesktopDataFolder() + "\K-Sources.TXT"
         ' An existing sources file is never touched, so this only seeds the example on first run.
         If File.Exists(sFile) = True Then Exit Sub
         'Path of an example SQL connection details file
@@ -127,7 +128,7 @@ Public Class frmSourceManager
         Dim obj As New welsaRio.DesktopExternalDataSource()
 
         ' If the lookup fails, the controls keep showing the previously selected source.
-        If obj.GetIndividualSourceDetails(sSourceName, sType, sFile, sTable, sFOID, sGEOM) = False Then Exit Sub
+        If obj.GetIndividualSourceDetails(sSourceName, sType, sFile, sTable, sFOID, sGEOM, False, False, False) = False Then Exit Sub
 
         ' Setting SelectedIndex first runs the type handler, which may put "FOID" in the field;
         ' the stored values assigned below then replace those defaults.
@@ -194,7 +195,12 @@ Public Class frmSourceManager
             sFile = txtPostGISconnection.Text
         End If
 
-        obj.SaveConnectionDetails(sSourceName, sType, sFile, txtTable.Text, txtFOIDfield.Text, txtGEOMfields.Text)
+        ' The settings this form doesn't show are kept as the source already has them.
+        Dim sHistory As String = "", sInspection As String = "", sINSERT As String = ""
+        Dim bAutoPublish As Boolean = False, bIsAutoQuery As Boolean = False, b3D As Boolean = False
+        obj.GetIndividualSourceHistoryDetails(sSourceName, sHistory, sInspection, sINSERT)
+        obj.GetIndividualSourceDetails(sSourceName, "", "", "", "", "", bAutoPublish, bIsAutoQuery, b3D)
+        obj.SaveConnectionDetails(sSourceName, sType, sFile, txtTable.Text, txtFOIDfield.Text, txtGEOMfields.Text, sHistory, sInspection, bAutoPublish, bIsAutoQuery, sINSERT, b3D)
     End Sub
     Private Function SelectFile(ByVal d As FileDialog, ByVal sTitle As String, ByVal sInitFolder As String, ByVal sDefault As String, _
                           ByVal sFilter As String, _
