@@ -554,8 +554,8 @@ skipfield:
                             bMandatory = True
                             sDefault = sDefault.Substring(1)
                         End If
-                        '{Fieldname:"Fault Code",FieldType:"List",NestedField:"Fault Code",,ListEntries:"","Mandatory":"True"}
-                        Dim sJSON As String = "{" & ExportHelper.mkJSONpair("Fieldname", FieldName) & ","
+                        '{FieldName:"Fault Code",FieldType:"List",NestedField:"Fault Code",,ListEntries:"","Mandatory":"True"}
+                        Dim sJSON As String = "{" & ExportHelper.mkJSONpair("FieldName", FieldName) & ","
                         sListEntries = ""
                         sNestedField = ""
                         sNestedList = ""
@@ -586,7 +586,7 @@ skipfield:
                             Case "N" 'Number
                                 sJSON = sJSON & ExportHelper.mkJSONpair("FieldType", "Numeric") & ","
                                 sJSON = sJSON & ExportHelper.mkJSONpair("FieldLength", iNewLen.ToString) & ","
-                                sJSON = sJSON & ExportHelper.mkJSONpair("FieldDecimal", iNewDecimalPlaces.ToString) 'plus length and decimal places
+                                sJSON = sJSON & ExportHelper.mkJSONpair("FieldDecimals", iNewDecimalPlaces.ToString) 'plus length and decimal places
                                 sListEntries = sDefault
                             Case Else
                                 If sDefault = "!HOT" Then 'exception - photo field
@@ -1080,8 +1080,9 @@ skipfield:
                                 iFOID += 1
                             End If
                             ' The class is always "PC", and ".000" is removed from the geometry.
-                            ' Example: POINT(1000.000 2000.000) becomes POINT(1000 2000).
-                            swJFL.WriteLine("{" & ExportHelper.mkJSONpair("_CLASS", "PC") & "," & ExportHelper.mkJSONpair("_FOID", sClass) & "," & ExportHelper.mkJSONpair("_GEOM", oGeom.Replace(".000", "")) & "},")
+                            ' Example: POINT(1000.000 2000.000) becomes POINT(1000 2000). The style
+                            ' and the MID values follow.
+                            swJFL.WriteLine("{" & ExportHelper.mkJSONpair("_CLASS", "PC") & "," & ExportHelper.mkJSONpair("_FOID", sClass) & "," & ExportHelper.mkJSONpair("_GEOM", oGeom.Replace(".000", "")) & "," & ExportHelper.mkJSONpair("_STYLE", sStyle) & IIf(sOutJson = "", "", "," & sOutJson) & "},")
                         End If
                     End If
                 End If
@@ -1225,8 +1226,9 @@ skipfield:
             DeleteFile(sKMZ)
             Dim zipme As Ionic.Zip.ZipFile = New Ionic.Zip.ZipFile(sKMZ)
             zipme.AddFile(sKMZCopy, "\tmp")
-            ' Every file in an Icons folder beside the output is packed. A missing folder makes
-            ' GetFiles throw, and the method then returns False.
+            ' Every file in an Icons folder beside the output is packed. A missing folder is
+            ' created empty first.
+            System.IO.Directory.CreateDirectory(sIconsFolder)
             zipme.AddFiles(System.IO.Directory.GetFiles(sIconsFolder), "\Icons")
             zipme.Save()
         Catch
@@ -1358,7 +1360,7 @@ skipfield:
         'find template definition file
         sTemplate = getMyDaldarixFolder() & "\Resources\KMLdefinition.KML"
         If Not System.IO.File.Exists(sTemplate) Then
-            sErrorMsg = "KML definition Not Found:" & sKML
+            sErrorMsg = "KML definition Not Found:" & sTemplate
             Return False
         End If
         'load both
@@ -1925,7 +1927,9 @@ skipfield:
             iColor = iColor + 1
             If iColor >= 7 Then iColor = 1
         Next
-        sLayersDef = sLayersDef.Trim(Environment.NewLine)
+        ' Only CR is trimmed, as the CRLF string did where it was written, so the last two
+        ' characters dropped below are the final CRLF of the layer.DXF fragments.
+        sLayersDef = sLayersDef.Trim(vbCr)
         sLayersDef = sLayersDef.Substring(0, sLayersDef.Length - 2)
         Return sLayersDef
     End Function
