@@ -249,7 +249,8 @@ Public Class frmExternalQueryRunner
         btnRun.Enabled = True
     End Sub
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Dim sCommand As String = Command()
+        ' Mono quotes an argument that holds a space ("Retrieve X.ZIP|Inbox"), so the quotes are trimmed.
+        Dim sCommand As String = Command().Trim(Chr(34))
         If sCommand <> "" Then
             ' Arguments take the form "query|recipient" and take precedence over saved settings.
             txtQueryName.Text = getCSVField(0, sCommand, "|")
