@@ -12,6 +12,7 @@ bash services.sh start
 trap 'bash services.sh stop' EXIT
 dotnet build GisSuite.slnx -v q -nologo
 export MONO_IOMAP=all
+export LD_LIBRARY_PATH="$PWD/stubs/spatialite/bin${LD_LIBRARY_PATH:+:$LD_LIBRARY_PATH}"
 TESTHOME=$(mktemp -d)
 export NUGET_PACKAGES="${NUGET_PACKAGES:-$HOME/.nuget/packages}"
 HOME="$TESTHOME" DOTNET_CLI_HOME="$HOME" \

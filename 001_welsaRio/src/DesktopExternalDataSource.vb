@@ -558,7 +558,7 @@ Public Class DesktopExternalDataSource
         For Each mySite In lstSites
             AddLogEntry("Checking:" & mySite.sClass)
             sJFL = GetTempFolder() & "\CommitQuery.JFL"
-            iHowManyInTDB = myDB.RebuildJFLfromDB(sJFL, mySite.sClass, dtContractStart, dtContractEnd)
+            iHowManyInTDB = myDB.RebuildJFLfromDB(sJFL, mySite.sClass, dtContractStart, dtContractEnd, "", "", True)
             If iHowManyInTDB > 0 Then
                 iTotal = iTotal + iHowManyInTDB
                 _myExportHelper.ReadJPGOptions(System.IO.Path.GetDirectoryName(mySite.sSourceFile))
@@ -1310,7 +1310,7 @@ Public Class DesktopExternalDataSource
         End If
         Dim sComboField As String
         sComboField = GetDataSourceExtentedSetting(myExternalDB.sClass, "CALCULATIONFIELD")
-        If sComboField <> "" Then
+        If sComboField <> "" And sJFL <> "" Then
             InsertComboFieldIntoData(sJFL, sComboField)
             Return GenericPerformSourceQuery
 

@@ -34,6 +34,17 @@ Public Class pelritoDBaccess
                 If sConnect.Contains("K-DB") = False Then
                     'HACK FOR Graphite basemaps - should be moved into a SQLite layer for a SQLiteDB class
                     Dim cmd As New SQLite.SQLiteCommand(_cnLITE)
+                    'extension loading is off until enabled; load_extension() then loads through the connection
+                    _cnLITE.EnableExtensions(True)
+                    _cnLITE.BindFunction(New SQLite.SQLiteFunctionAttribute("load_extension", 1, SQLite.FunctionType.Scalar), New SQLite.SQLiteInvokeDelegate(
+                        Function(sFn As String, oArgs As Object()) As Object
+                            Try
+                                _cnLITE.LoadExtension(oArgs(0))
+                            Catch ex As Exception
+                                Return ex
+                            End Try
+                            Return Nothing
+                        End Function), Nothing)
                     cmd.CommandText = "SELECT load_extension('libspatialite-1.dll');"
                     cmd.ExecuteScalar()
                 End If
@@ -130,7 +141,7 @@ Public Class pelritoDBaccess
 
             If _bLITE Then
                 Try
-                    If _readerLITE.GetDataTypeName(iInx) = "Byte[]" Then
+                    If _readerLITE.GetFieldType(iInx).Name = "Byte[]" Then
                         Return ""
                     End If
 
@@ -146,7 +157,7 @@ Public Class pelritoDBaccess
                     Return s
                 Catch ex As Exception
                     Try
-                        Dim s As String = _readerLITE.GetString(iInx)
+                        Dim s As String = _readerLITE.GetValue(iInx).ToString
                         Return s
                     Catch ex1 As Exception
                         Return ""
@@ -444,7 +455,7 @@ Public Class pelritoDBaccess
         If dtLower.Year > dt.Year Then sSQL &= "editted>" & SQLAccessDate(dtLower) & " AND "
         If dtUpper.Year > dt.Year Then sSQL &= "editted<" & SQLAccessDate(dtUpper) & " AND "
 
-        If sUser <> "" Then sSQL &= "user='" & Replace(sUser, "'", "''") & "' AND "
+        If sUser <> "" Then sSQL &= "username='" & Replace(sUser, "'", "''") & "' AND "
         If bOnlyNotExported Then sSQL &= "exported<>1 AND "
 
         If sSQL <> "" Then
@@ -534,7 +545,7 @@ Public Class pelritoDBaccess
                     "0)"
             _pelritoCN.ExecuteNonQuery(sSQL)
         Catch ex As Exception
-            If (ex.Message.Contains("duplicate") Or ex.Message.Contains("not unique")) Then
+            If (ex.Message.Contains("duplicate") Or ex.Message.Contains("not unique") Or ex.Message.Contains("UNIQUE constraint")) Then
                 bExists = True
             Else
                 AddLogEntry("Error Creating Header:" & sSQL & " - " & ex.Message)
@@ -1716,8 +1727,8 @@ Public Class pelritoDBaccess
             sJobName = getCSVField(0, joblet, ",")
             sUser = getCSVField(2, joblet, ",")
 
-            sCnt = "SELECT count(*) FROM tblFeatures WHERE job=" & sqlTextDelim(sJobName)
-            sCnt &= " OR job like " & sqlTextDelim(sJobName & "%")
+            sCnt = "SELECT count(*) FROM tblFeatures WHERE (job=" & sqlTextDelim(sJobName)
+            sCnt &= " OR job like " & sqlTextDelim(sJobName & "%") & ")"
 
             If sFeatureOfInterest <> "" Then
                 Dim sFOI As String = sFeatureOfInterest
