@@ -614,7 +614,8 @@ Public Class JFLtoGRP
         For itype = 1 To 3
             sFileList = System.IO.Directory.GetFiles(sFolder)
             For Each strFile In sFileList
-                strFile = strFile.ToUpper
+                ' Only the name is upper-cased: the folder keeps its case, as case-sensitive file systems need.
+                strFile = System.IO.Path.Combine(sFolder, System.IO.Path.GetFileName(strFile).ToUpper)
                 If (itype = 1 And strFile.Contains("A.PMM")) Or _
                     (itype = 2 And strFile.Contains("L.PMM")) Or _
                     (itype = 3 And strFile.Contains("T.PMM")) Then
@@ -963,6 +964,8 @@ Public Class JFLtoGRP
                 ReBuildMMGroup(sGRPFile)
                 CreateGroupBag(System.IO.Path.ChangeExtension(sGRPFile, ".BAG"), True)
             Next
+            ' The map's own GRP then lists the subfolders' GRP files.
+            ReBuildMMGroupOfGroups(System.IO.Path.GetDirectoryName(sGRP))
         End If
         '************************************
         '************************************

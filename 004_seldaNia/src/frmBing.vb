@@ -369,7 +369,7 @@ Public Class frmBing
 		g.Dispose()
 
 
-		bmpNew.Save(sCacheFile)
+		bmpNew.Save(sCacheFile.Replace("\", "/"))
 
 
 	End Sub
