@@ -27,7 +27,7 @@ Public Class DesktopCoordSysConverter
         Try
             For Each sLine In System.IO.File.ReadAllLines(sDATfile)
                 sLine = sLine.Trim
-                If sLine = "" OrElse sLine.StartsWith(";") OrElse sLine.StartsWith("#") OrElse sLine.IndexOf("=") < 1 Then Continue For
+                If sLine = "" Or sLine.StartsWith(";") Or sLine.StartsWith("#") Or sLine.IndexOf("=") < 1 Then Continue For
                 sKey = sLine.Substring(0, sLine.IndexOf("=")).Trim.ToUpper
                 dValue = Double.Parse(sLine.Substring(sLine.IndexOf("=") + 1).Trim, Globalization.CultureInfo.InvariantCulture)
                 Select Case sKey

@@ -21,8 +21,12 @@ Namespace Global.pelrito
                     Return -1
                 End If
                 sFOIDField = myTable.FindField("FOID")
+                If sFOIDField = "" Then
+                    clsJFLtoPostGIS.AddLogEntry("Errors Committing " & sClass & ":No FOID field in " & sTable)
+                    Return -1
+                End If
                 sShapeField = myTable.FindField("SHAPE")
-                For Each sLine In ReadAllLines(sJFL)
+                For Each sLine As String In ReadAllLines(sJFL)
                     If Not clsJFLtoPostGIS.isRecordToCommit(sLine, sClass) Then Continue For
                     sFOID = ExtractJSONfield("_FOID", sLine)
                     myRow = myTable.FindRow(sFOIDField, sFOID)
@@ -33,7 +37,7 @@ Namespace Global.pelrito
                     If sShapeField <> "" And ExtractJSONfield("_GEOM", sLine) <> "" Then
                         myRow.Value(sShapeField) = To2D(ExtractJSONfield("_GEOM", sLine))
                     End If
-                    For Each fld In ExtractJSONFieldNames(sLine)
+                    For Each fld As String In ExtractJSONFieldNames(sLine)
                         sField = myTable.FindField(fld)
                         If fld.StartsWith("_") Or sField = "" Or sField = sFOIDField Or sField = sShapeField Then Continue For
                         ' lookups are held as value|description: the value is committed

@@ -9,12 +9,13 @@ Namespace Global.pelrito
         Private Function Connect(ByVal sConnectionFile As String) As Npgsql.NpgsqlConnection
             Dim sSrc As String = ReadCompleteFile(sConnectionFile).Trim
             Dim csb As New Npgsql.NpgsqlConnectionStringBuilder
+            Dim cn As Npgsql.NpgsqlConnection
             csb.Host = getCSVField(0, sSrc, ";").Trim
             csb.Port = IIf(getCSVFieldI(1, sSrc, ";") > 0, getCSVFieldI(1, sSrc, ";"), 5432)
             csb.Database = getCSVField(2, sSrc, ";").Trim
             csb.Username = getCSVField(3, sSrc, ";").Trim
             csb.Password = getCSVField(4, sSrc, ";").Trim
-            Dim cn As New Npgsql.NpgsqlConnection(csb.ConnectionString)
+            cn = New Npgsql.NpgsqlConnection(csb.ConnectionString)
             cn.Open()
             Return cn
         End Function
@@ -55,39 +56,45 @@ Namespace Global.pelrito
 
         ''' <summary>The single integer answer of the SQL (0 when it gives none), -1 on failure.</summary>
         Public Function SimpleQuery(ByVal sConnectionFile As String, ByVal sTable As String, ByVal sSQL As String) As Integer
+            Dim cn As Npgsql.NpgsqlConnection = Nothing
+            Dim cmd As Npgsql.NpgsqlCommand
+            Dim oResult As Object
             Try
-                Using cn = Connect(sConnectionFile)
-                    Using cmd As New Npgsql.NpgsqlCommand(sSQL, cn)
-                        Dim oResult As Object = cmd.ExecuteScalar
-                        If oResult Is Nothing OrElse IsDBNull(oResult) Then Return 0
-                        Return CInt(oResult)
-                    End Using
-                End Using
+                cn = Connect(sConnectionFile)
+                cmd = New Npgsql.NpgsqlCommand(sSQL, cn)
+                oResult = cmd.ExecuteScalar
+                cn.Close()
             Catch ex As Exception
+                If Not cn Is Nothing Then cn.Close()
                 AddLogEntry("PostGIS SimpleQuery Err:" & sSQL & " (" & ex.Message & ")")
                 Return -1
             End Try
+            If oResult Is Nothing Then Return 0
+            If IsDBNull(oResult) Then Return 0
+            Return CInt(oResult)
         End Function
 
         ''' <summary>The rows as name:value(TAB)... lines.</summary>
         Public Function Query(ByVal sConnectionFile As String, ByVal sTable As String, ByVal sSQL As String) As String
             Dim sSrc As New System.Text.StringBuilder
+            Dim cn As Npgsql.NpgsqlConnection = Nothing
+            Dim cmd As Npgsql.NpgsqlCommand
+            Dim rdr As Npgsql.NpgsqlDataReader
             Try
-                Using cn = Connect(sConnectionFile)
-                    Using cmd As New Npgsql.NpgsqlCommand(sSQL, cn)
-                        Using rdr = cmd.ExecuteReader
-                            While rdr.Read
-                                For i As Integer = 0 To rdr.FieldCount - 1
-                                    sSrc.Append(rdr.GetName(i) & ":" & ValueText(rdr, i) & vbTab)
-                                Next
-                                sSrc.Append(vbCrLf)
-                            End While
-                        End Using
-                    End Using
-                End Using
+                cn = Connect(sConnectionFile)
+                cmd = New Npgsql.NpgsqlCommand(sSQL, cn)
+                rdr = cmd.ExecuteReader
+                While rdr.Read
+                    For i As Integer = 0 To rdr.FieldCount - 1
+                        sSrc.Append(rdr.GetName(i) & ":" & ValueText(rdr, i) & vbTab)
+                    Next
+                    sSrc.Append(vbCrLf)
+                End While
+                rdr.Close()
             Catch ex As Exception
                 AddLogEntry("PostGIS Query Err:" & sSQL & " (" & ex.Message & ")")
             End Try
+            If Not cn Is Nothing Then cn.Close()
             Return sSrc.ToString
         End Function
 
@@ -101,6 +108,10 @@ Namespace Global.pelrito
             Dim sStyle As String
             Dim sGeom As String
             Dim sValue As String
+            Dim sSB As System.Text.StringBuilder
+            Dim oWriter As IO.StreamWriter = Nothing
+            Dim cmd As Npgsql.NpgsqlCommand
+            Dim rdr As Npgsql.NpgsqlDataReader
             Try
                 cn = Connect(sConnectionFile)
             Catch ex As Exception
@@ -113,25 +124,28 @@ Namespace Global.pelrito
             If sStyle = "" Then sStyle = "Yellow,1"
             If ToInt(ExtractJSONfield("MapAnno", sValue)) > 0 Then sStyle = sStyle & "," & ExtractJSONfield("MapAnno", sValue)
             Try
-                Using oWriter As New IO.StreamWriter(sJFL), cmd As New Npgsql.NpgsqlCommand(sSQL, cn), rdr = cmd.ExecuteReader
-                    While rdr.Read
-                        Dim sSB As New System.Text.StringBuilder
-                        sGeom = ValueText(rdr, 1).Replace(" (", "(").Replace("((", "(").Replace("))", ")").Replace(", ", ",")
-                        For i As Integer = 2 To rdr.FieldCount - 1
-                            ' geometry columns are given as WKT in _GEOM
-                            If rdr.GetDataTypeName(i).EndsWith("geometry") Then Continue For
-                            sValue = ValueText(rdr, i)
-                            If sValue.ToUpper.Contains(".JPG") And sValue.Contains("\") Then sValue = sValue.Substring(sValue.LastIndexOf("\") + 1)
-                            sSB.Append(rdr.GetName(i) & ":""" & sValue & """,")
-                        Next
-                        oWriter.WriteLine("{" & mkJSONpair("_CLASS", sClass) & "," & mkJSONpair("_FOID", ValueText(rdr, 0)) & "," & _
-                                          mkJSONpair("_GEOM", sGeom) & "," & mkJSONpair("_STYLE", sStyle) & "," & sSB.ToString & "},")
-                        iLineCount += 1
-                    End While
-                End Using
+                oWriter = New IO.StreamWriter(sJFL)
+                cmd = New Npgsql.NpgsqlCommand(sSQL, cn)
+                rdr = cmd.ExecuteReader
+                While rdr.Read
+                    sSB = New System.Text.StringBuilder
+                    sGeom = ValueText(rdr, 1).Replace(" (", "(").Replace("((", "(").Replace("))", ")").Replace(", ", ",")
+                    For i As Integer = 2 To rdr.FieldCount - 1
+                        ' geometry columns are given as WKT in _GEOM
+                        If rdr.GetDataTypeName(i).EndsWith("geometry") Then Continue For
+                        sValue = ValueText(rdr, i)
+                        If sValue.ToUpper.Contains(".JPG") And sValue.Contains("\") Then sValue = sValue.Substring(sValue.LastIndexOf("\") + 1)
+                        sSB.Append(rdr.GetName(i) & ":""" & sValue & """,")
+                    Next
+                    oWriter.WriteLine("{" & mkJSONpair("_CLASS", sClass) & "," & mkJSONpair("_FOID", ValueText(rdr, 0)) & "," & _
+                                      mkJSONpair("_GEOM", sGeom) & "," & mkJSONpair("_STYLE", sStyle) & "," & sSB.ToString & "},")
+                    iLineCount += 1
+                End While
+                rdr.Close()
             Catch ex As Exception
                 ShowError("Invalid Query:" & Environment.NewLine & sSQL & Environment.NewLine & ex.Message)
             End Try
+            If Not oWriter Is Nothing Then oWriter.Close()
             cn.Close()
             Return iLineCount
         End Function
@@ -151,67 +165,74 @@ Namespace Global.pelrito
             Dim sFOID As String
             Dim sGeom As String
             Dim sSet As String
-            Dim cn As Npgsql.NpgsqlConnection
+            Dim sColumn As String
+            Dim sValue As String
+            Dim cn As Npgsql.NpgsqlConnection = Nothing
+            Dim cmd As Npgsql.NpgsqlCommand
+            Dim rdr As Npgsql.NpgsqlDataReader
             Try
                 cn = Connect(sConnectionFile)
-                Using cmd As New Npgsql.NpgsqlCommand("SELECT * FROM " & sTable & " LIMIT 0", cn), rdr = cmd.ExecuteReader
-                    For i As Integer = 0 To rdr.FieldCount - 1
-                        sColumns.Add(rdr.GetName(i))
-                    Next
-                End Using
+                cmd = New Npgsql.NpgsqlCommand("SELECT * FROM " & sTable & " LIMIT 0", cn)
+                rdr = cmd.ExecuteReader
+                For i As Integer = 0 To rdr.FieldCount - 1
+                    sColumns.Add(rdr.GetName(i))
+                Next
+                rdr.Close()
                 If sGeomColumn <> "" Then
-                    Using cmd As New Npgsql.NpgsqlCommand("SELECT Find_SRID(@schema, @table, @column)", cn)
-                        AddParam(cmd, "schema", IIf(sTable.Contains("."), getCSVField(0, sTable.ToLower, "."), "public"))
-                        AddParam(cmd, "table", IIf(sTable.Contains("."), getCSVField(1, sTable.ToLower, "."), sTable.ToLower))
-                        AddParam(cmd, "column", sGeomColumn.ToLower)
-                        sSRID = CInt(cmd.ExecuteScalar).ToString
-                    End Using
+                    cmd = New Npgsql.NpgsqlCommand("SELECT Find_SRID(@schema, @table, @column)", cn)
+                    AddParam(cmd, "schema", IIf(sTable.Contains("."), getCSVField(0, sTable.ToLower, "."), "public"))
+                    AddParam(cmd, "table", IIf(sTable.Contains("."), getCSVField(1, sTable.ToLower, "."), sTable.ToLower))
+                    AddParam(cmd, "column", sGeomColumn.ToLower)
+                    sSRID = CInt(cmd.ExecuteScalar).ToString
                 End If
             Catch ex As Exception
+                If Not cn Is Nothing Then cn.Close()
                 AddLogEntry("Errors Committing " & sClass & " to PostGIS:" & ex.Message)
                 Return -1
             End Try
-            For Each sLine In ReadAllLines(sJFL)
+            For Each sLine As String In ReadAllLines(sJFL)
                 If Not isRecordToCommit(sLine, sClass) Then Continue For
                 sFOID = ExtractJSONfield("_FOID", sLine)
                 Try
-                    Using cmd As New Npgsql.NpgsqlCommand("SELECT count(*) FROM " & sTable & " WHERE " & sFoidField & "=@foid", cn)
-                        AddParam(cmd, "foid", sFOID)
-                        If CInt(cmd.ExecuteScalar) = 0 Then
-                            cmd.CommandText = "INSERT INTO " & sTable & " (" & sFoidField & ") VALUES (@foid)"
-                            cmd.ExecuteNonQuery()
-                        End If
-                    End Using
-                    Using cmd As New Npgsql.NpgsqlCommand("", cn)
-                        sSet = ""
-                        sGeom = ExtractJSONfield("_GEOM", sLine)
-                        If sGeomColumn <> "" And sGeom <> "" Then
-                            If Not bIs3d Then sGeom = To2D(sGeom)
-                            If sGeom.StartsWith("POLYGON") And Not sGeom.Contains("((") Then sGeom = sGeom.Replace("(", "((").Replace(")", "))")
-                            sSet = sGeomColumn & "=ST_GeomFromText(@geom," & sSRID & "),"
-                            AddParam(cmd, "geom", sGeom)
-                        End If
-                        For Each fld In ExtractJSONFieldNames(sLine)
-                            Dim sColumn As String = sColumns.Find(Function(c) c.ToUpper = fld.ToUpper)
-                            If fld.StartsWith("_") OrElse sColumn Is Nothing OrElse sColumn.ToUpper = sGeomColumn.ToUpper OrElse sColumn.ToUpper = sFoidField.ToUpper Then Continue For
-                            Dim sValue As String = getCSVField(0, ExtractJSONfield(fld, sLine), "|")
-                            ' dd/mm/yyyy dates go in as yyyy-mm-dd
-                            If System.Text.RegularExpressions.Regex.IsMatch(sValue, "^\d\d/\d\d/\d{4}") Then sValue = sValue.Substring(6, 4) & "-" & sValue.Substring(3, 2) & "-" & sValue.Substring(0, 2) & sValue.Substring(10)
-                            sSet = sSet & """" & sColumn & """=@p" & cmd.Parameters.Count & ","
-                            AddParam(cmd, "p" & cmd.Parameters.Count, sValue)
+                    cmd = New Npgsql.NpgsqlCommand("SELECT count(*) FROM " & sTable & " WHERE " & sFoidField & "=@foid", cn)
+                    AddParam(cmd, "foid", sFOID)
+                    If CInt(cmd.ExecuteScalar) = 0 Then
+                        cmd.CommandText = "INSERT INTO " & sTable & " (" & sFoidField & ") VALUES (@foid)"
+                        cmd.ExecuteNonQuery()
+                    End If
+                    cmd = New Npgsql.NpgsqlCommand("", cn)
+                    sSet = ""
+                    sGeom = ExtractJSONfield("_GEOM", sLine)
+                    If sGeomColumn <> "" And sGeom <> "" Then
+                        If Not bIs3d Then sGeom = To2D(sGeom)
+                        If sGeom.StartsWith("POLYGON") And Not sGeom.Contains("((") Then sGeom = sGeom.Replace("(", "((").Replace(")", "))")
+                        sSet = sGeomColumn & "=ST_GeomFromText(@geom," & sSRID & "),"
+                        AddParam(cmd, "geom", sGeom)
+                    End If
+                    For Each fld As String In ExtractJSONFieldNames(sLine)
+                        ' the table's own name of the column
+                        sColumn = ""
+                        For Each sCol As String In sColumns
+                            If sColumn = "" And sCol.ToUpper = fld.ToUpper Then sColumn = sCol
                         Next
-                        If sSet <> "" Then
-                            cmd.CommandText = "UPDATE " & sTable & " SET " & sSet.TrimEnd(","c) & " WHERE " & sFoidField & "=@foid"
-                            AddParam(cmd, "foid", sFOID)
-                            cmd.ExecuteNonQuery()
-                        End If
-                    End Using
+                        If fld.StartsWith("_") Or sColumn = "" Then Continue For
+                        If sColumn.ToUpper = sGeomColumn.ToUpper Or sColumn.ToUpper = sFoidField.ToUpper Then Continue For
+                        sValue = getCSVField(0, ExtractJSONfield(fld, sLine), "|")
+                        ' dd/mm/yyyy dates go in as yyyy-mm-dd
+                        If sValue Like "##/##/####*" Then sValue = sValue.Substring(6, 4) & "-" & sValue.Substring(3, 2) & "-" & sValue.Substring(0, 2) & sValue.Substring(10)
+                        sSet = sSet & """" & sColumn & """=@p" & cmd.Parameters.Count & ","
+                        AddParam(cmd, "p" & cmd.Parameters.Count, sValue)
+                    Next
+                    If sSet <> "" Then
+                        cmd.CommandText = "UPDATE " & sTable & " SET " & sSet.TrimEnd(","c) & " WHERE " & sFoidField & "=@foid"
+                        AddParam(cmd, "foid", sFOID)
+                        cmd.ExecuteNonQuery()
+                    End If
                     If sLatestInspection <> "" Then
-                        Using cmd As New Npgsql.NpgsqlCommand("UPDATE " & getCSVField(0, sLatestInspection, ",") & " SET " & getCSVField(2, sLatestInspection, ",") & "=@foid WHERE " & getCSVField(1, sLatestInspection, ",") & "=@value", cn)
-                            AddParam(cmd, "foid", sFOID)
-                            AddParam(cmd, "value", ExtractJSONfield(getCSVField(1, sLatestInspection, ","), sLine))
-                            cmd.ExecuteNonQuery()
-                        End Using
+                        cmd = New Npgsql.NpgsqlCommand("UPDATE " & getCSVField(0, sLatestInspection, ",") & " SET " & getCSVField(2, sLatestInspection, ",") & "=@foid WHERE " & getCSVField(1, sLatestInspection, ",") & "=@value", cn)
+                        AddParam(cmd, "foid", sFOID)
+                        AddParam(cmd, "value", ExtractJSONfield(getCSVField(1, sLatestInspection, ","), sLine))
+                        cmd.ExecuteNonQuery()
                     End If
                     iCommits = iCommits + 1
                 Catch ex As Exception

@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.Net
-
 ''' <summary>
 ''' FTP client for sending and fetching files. The server, port, user and password come from the
 ''' settings FTPSERVER, FTPPORT, FTPUSER and FTPPASSWORD in K-Config.TXT. Remote paths may use
@@ -15,8 +12,6 @@ Public Class pelritoFTP
     Private _sPassword As String = ""
     Private _bPassive As Boolean = True
 
-    Public Sub New()
-    End Sub
     Public Sub ReadConfigFromSettings()
         Dim sPort As String
         _sServer = GetConfigSetting("FTPSERVER")
@@ -27,8 +22,9 @@ Public Class pelritoFTP
     End Sub
     Private Function MakeRequest(ByVal sRemotePath As String, ByVal sMethod As String) As FtpWebRequest
         Dim sUri As String
+        Dim myRequest As FtpWebRequest
         sUri = "ftp://" & _sServer & ":" & _iPort & "/" & sRemotePath.Replace("\", "/").TrimStart("/"c)
-        Dim myRequest As FtpWebRequest = CType(WebRequest.Create(sUri), FtpWebRequest)
+        myRequest = CType(WebRequest.Create(sUri), FtpWebRequest)
         myRequest.Method = sMethod
         myRequest.Credentials = New NetworkCredential(_sUser, _sPassword)
         myRequest.UsePassive = _bPassive
@@ -48,8 +44,7 @@ Public Class pelritoFTP
         End If
         Try
             RaiseEvent eProgressMessage("Connecting to " & _sServer & "...")
-            Using myResponse As FtpWebResponse = CType(MakeRequest("", WebRequestMethods.Ftp.ListDirectory).GetResponse(), FtpWebResponse)
-            End Using
+            MakeRequest("", WebRequestMethods.Ftp.ListDirectory).GetResponse().Close()
             RaiseEvent eProgressMessage("Connected to " & _sServer)
             Return True
         Catch ex As Exception
@@ -64,6 +59,12 @@ Public Class pelritoFTP
     Public Function SendToFTP(ByVal sLocalFile As String, ByVal sRemotePath As String, ByVal bAscii As Boolean) As Boolean
         Dim sFolders() As String = sRemotePath.Replace("\", "/").Trim("/"c).Split("/"c)
         Dim sFolder As String = ""
+        Dim myRequest As FtpWebRequest
+        Dim fsIn As FileStream = Nothing
+        Dim sOut As Stream = Nothing
+        Dim bBuffer(65535) As Byte
+        Dim iRead As Integer
+        Dim lSent As Long = 0
         For i As Integer = 0 To sFolders.Length - 2
             sFolder = sFolder & sFolders(i) & "/"
             Try
@@ -74,23 +75,25 @@ Public Class pelritoFTP
         Next
         Try
             RaiseEvent eProgressMessage("Sending " & Path.GetFileName(sLocalFile) & "...")
-            Dim myRequest As FtpWebRequest = MakeRequest(sRemotePath, WebRequestMethods.Ftp.UploadFile)
+            myRequest = MakeRequest(sRemotePath, WebRequestMethods.Ftp.UploadFile)
             myRequest.UseBinary = Not bAscii
-            Dim lSent As Long = 0
-            Using fsIn As New FileStream(sLocalFile, FileMode.Open, FileAccess.Read), sOut As Stream = myRequest.GetRequestStream()
-                Dim bBuffer(65535) As Byte
-                Dim iRead As Integer = fsIn.Read(bBuffer, 0, bBuffer.Length)
-                While iRead > 0
-                    sOut.Write(bBuffer, 0, iRead)
-                    lSent = lSent + iRead
-                    RaiseEvent eProgressMessage("Sent " & lSent & " of " & fsIn.Length & " bytes")
-                    iRead = fsIn.Read(bBuffer, 0, bBuffer.Length)
-                End While
-            End Using
+            fsIn = New FileStream(sLocalFile, FileMode.Open, FileAccess.Read)
+            sOut = myRequest.GetRequestStream()
+            iRead = fsIn.Read(bBuffer, 0, bBuffer.Length)
+            While iRead > 0
+                sOut.Write(bBuffer, 0, iRead)
+                lSent = lSent + iRead
+                RaiseEvent eProgressMessage("Sent " & lSent & " of " & fsIn.Length & " bytes")
+                iRead = fsIn.Read(bBuffer, 0, bBuffer.Length)
+            End While
+            sOut.Close()
+            fsIn.Close()
             myRequest.GetResponse().Close()
             RaiseEvent eProgressMessage("Sent " & Path.GetFileName(sLocalFile))
             Return True
         Catch ex As Exception
+            If Not sOut Is Nothing Then sOut.Close()
+            If Not fsIn Is Nothing Then fsIn.Close()
             RaiseEvent eErrorMessage("FTP send failed: " & ex.Message)
             Return False
         End Try
@@ -99,24 +102,34 @@ Public Class pelritoFTP
     ''' Downloads sRemotePath into sLocalFile (overwritten). bAscii fetches in text mode, otherwise binary.
     ''' </summary>
     Public Function RetrieveFromFTP(ByVal sRemotePath As String, ByVal sLocalFile As String, ByVal bAscii As Boolean) As Boolean
+        Dim myRequest As FtpWebRequest
+        Dim myResponse As WebResponse = Nothing
+        Dim sIn As Stream
+        Dim fsOut As FileStream = Nothing
+        Dim bBuffer(65535) As Byte
+        Dim iRead As Integer
+        Dim lGot As Long = 0
         Try
             RaiseEvent eProgressMessage("Fetching " & Path.GetFileName(sLocalFile) & "...")
-            Dim myRequest As FtpWebRequest = MakeRequest(sRemotePath, WebRequestMethods.Ftp.DownloadFile)
+            myRequest = MakeRequest(sRemotePath, WebRequestMethods.Ftp.DownloadFile)
             myRequest.UseBinary = Not bAscii
-            Dim lGot As Long = 0
-            Using myResponse As WebResponse = myRequest.GetResponse(), sIn As Stream = myResponse.GetResponseStream(), fsOut As New FileStream(sLocalFile, FileMode.Create, FileAccess.Write)
-                Dim bBuffer(65535) As Byte
-                Dim iRead As Integer = sIn.Read(bBuffer, 0, bBuffer.Length)
-                While iRead > 0
-                    fsOut.Write(bBuffer, 0, iRead)
-                    lGot = lGot + iRead
-                    RaiseEvent eProgressMessage("Received " & lGot & " bytes")
-                    iRead = sIn.Read(bBuffer, 0, bBuffer.Length)
-                End While
-            End Using
+            myResponse = myRequest.GetResponse()
+            sIn = myResponse.GetResponseStream()
+            fsOut = New FileStream(sLocalFile, FileMode.Create, FileAccess.Write)
+            iRead = sIn.Read(bBuffer, 0, bBuffer.Length)
+            While iRead > 0
+                fsOut.Write(bBuffer, 0, iRead)
+                lGot = lGot + iRead
+                RaiseEvent eProgressMessage("Received " & lGot & " bytes")
+                iRead = sIn.Read(bBuffer, 0, bBuffer.Length)
+            End While
+            fsOut.Close()
+            myResponse.Close()
             RaiseEvent eProgressMessage("Received " & Path.GetFileName(sLocalFile))
             Return True
         Catch ex As Exception
+            If Not fsOut Is Nothing Then fsOut.Close()
+            If Not myResponse Is Nothing Then myResponse.Close()
             RaiseEvent eErrorMessage("FTP retrieve failed: " & ex.Message)
             Return False
         End Try

@@ -8,19 +8,11 @@ Public Module pelritoMaths
     Public Class dPT
         Public X As Double
         Public Y As Double
-        Public Sub New()
-        End Sub
-        Public Sub New(ByVal dX As Double, ByVal dY As Double)
-            X = dX
-            Y = dY
-        End Sub
     End Class
     Public Class dPT3d
         Public X As Double
         Public Y As Double
         Public Z As Double
-        Public Sub New()
-        End Sub
         Public Sub New(ByVal dX As Double, ByVal dY As Double, ByVal dZ As Double)
             X = dX
             Y = dY
@@ -30,10 +22,6 @@ Public Module pelritoMaths
     Public Class dRECT3d
         Public pLL As dPT3d
         Public pUR As dPT3d
-        Public Sub New()
-            pLL = New dPT3d
-            pUR = New dPT3d
-        End Sub
         Public Sub New(ByVal ptLowerLeft As dPT3d, ByVal ptUpperRight As dPT3d)
             pLL = ptLowerLeft
             pUR = ptUpperRight
@@ -88,7 +76,7 @@ Public Module pelritoMaths
         Dim sCoords As String
         pts.Clear()
         sCoords = sWKTcoords(sWKT)
-        For Each sVertex In sCoords.Split(","c)
+        For Each sVertex As String In sCoords.Split(","c)
             If sVertex.Trim <> "" Then pts.Add(ParsePT(sVertex))
         Next
         Return pts.Count
@@ -104,15 +92,19 @@ Public Module pelritoMaths
     ''' </summary>
     Public Function PolyLinetoWKT(ByVal pts As List(Of dPT3d), ByVal bClosed As Boolean) As String
         Dim sb As New System.Text.StringBuilder
-        If pts Is Nothing OrElse pts.Count = 0 Then Return ""
-        Dim bWithZ As Boolean = pts.Any(Function(p) p.Z <> 0)
+        Dim bWithZ As Boolean = False
+        If pts Is Nothing Then Return ""
+        If pts.Count = 0 Then Return ""
+        For Each pt As dPT3d In pts
+            If pt.Z <> 0 Then bWithZ = True
+        Next
         sb.Append(IIf(bClosed, "POLYGON(", "LINESTRING("))
         For i As Integer = 0 To pts.Count - 1
             If i > 0 Then sb.Append(",")
             sb.Append(sPT(pts(i), bWithZ))
         Next
         If bClosed And pts.Count > 1 Then
-            If pts.First.X <> pts.Last.X Or pts.First.Y <> pts.Last.Y Then sb.Append("," & sPT(pts.First, bWithZ))
+            If pts(0).X <> pts(pts.Count - 1).X Or pts(0).Y <> pts(pts.Count - 1).Y Then sb.Append("," & sPT(pts(0), bWithZ))
         End If
         sb.Append(")")
         Return sb.ToString
@@ -129,10 +121,13 @@ Public Module pelritoMaths
         Dim dCross As Double
         Dim p1 As dPT3d
         Dim p2 As dPT3d
-        If pts Is Nothing OrElse pts.Count = 0 Then Return New dPT3d(0, 0, 0)
+        Dim dX0 As Double
+        Dim dY0 As Double
+        If pts Is Nothing Then Return New dPT3d(0, 0, 0)
+        If pts.Count = 0 Then Return New dPT3d(0, 0, 0)
         ' relative to the first point to keep precision with large eastings/northings
-        Dim dX0 As Double = pts(0).X
-        Dim dY0 As Double = pts(0).Y
+        dX0 = pts(0).X
+        dY0 = pts(0).Y
         For i As Integer = 0 To pts.Count - 1
             p1 = pts(i)
             p2 = pts((i + 1) Mod pts.Count)
@@ -142,7 +137,13 @@ Public Module pelritoMaths
             dCY += ((p1.Y - dY0) + (p2.Y - dY0)) * dCross
         Next
         If Math.Abs(dArea) < 0.000000001 Then
-            Return New dPT3d(pts.Average(Function(p) p.X), pts.Average(Function(p) p.Y), pts(0).Z)
+            dCX = 0
+            dCY = 0
+            For Each pt As dPT3d In pts
+                dCX += pt.X
+                dCY += pt.Y
+            Next
+            Return New dPT3d(dCX / pts.Count, dCY / pts.Count, pts(0).Z)
         End If
         Return New dPT3d(dX0 + dCX / (3 * dArea), dY0 + dCY / (3 * dArea), pts(0).Z)
     End Function
@@ -152,9 +153,28 @@ Public Module pelritoMaths
     ''' "LINESTRING(1 2 3,4 5 6)" gives "LINESTRING(1 2,4 5)". Brackets and the type name stay.
     ''' </summary>
     Public Function To2D(ByVal sWKT As String) As String
+        Dim sb As New System.Text.StringBuilder
+        Dim sVertex As String = ""
         If sWKT Is Nothing Then Return ""
-        Return System.Text.RegularExpressions.Regex.Replace(sWKT,
-            "(-?[\d.eE+-]+)\s+(-?[\d.eE+-]+)\s+-?[\d.eE+-]+(?=\s*[,)])", "$1 $2")
+        For Each c As Char In sWKT
+            If c = "(" Or c = ")" Or c = "," Then
+                sb.Append(Vertex2D(sVertex) & c)
+                sVertex = ""
+            Else
+                sVertex = sVertex & c
+            End If
+        Next
+        sb.Append(sVertex)
+        Return sb.ToString
+    End Function
+
+    ' "x y z" gives "x y" (its leading space kept); any other text stays as it is
+    Private Function Vertex2D(ByVal sVertex As String) As String
+        Dim sParts() As String
+        sParts = sVertex.Trim.Split(New Char() {" "c, ControlChars.Tab}, StringSplitOptions.RemoveEmptyEntries)
+        If sParts.Length <> 3 Then Return sVertex
+        If Not (IsNumeric(sParts(0)) And IsNumeric(sParts(1)) And IsNumeric(sParts(2))) Then Return sVertex
+        Return sVertex.Substring(0, sVertex.Length - sVertex.TrimStart.Length) & sParts(0) & " " & sParts(1)
     End Function
 
     ''' <summary>Radians to degrees.</summary>

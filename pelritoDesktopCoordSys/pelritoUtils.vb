@@ -47,7 +47,7 @@ Public Module pelritoUtils
     Public Function DeleteFiles(ByVal sFolder As String, ByVal sWild As String) As Boolean
         Dim bOK As Boolean = True
         If Not IO.Directory.Exists(sFolder) Then Return True
-        For Each sFile In IO.Directory.GetFiles(sFolder, sWild)
+        For Each sFile As String In IO.Directory.GetFiles(sFolder, sWild)
             If Not DeleteFile(sFile) Then bOK = False
         Next
         Return bOK
@@ -56,7 +56,7 @@ Public Module pelritoUtils
     ''' <summary>The lines of a file; an empty list when the file is missing.</summary>
     Public Function ReadAllLines(ByVal sFile As String) As List(Of String)
         If Not IO.File.Exists(sFile) Then Return New List(Of String)
-        Return IO.File.ReadAllLines(sFile).ToList
+        Return New List(Of String)(IO.File.ReadAllLines(sFile))
     End Function
 
     ''' <summary>The whole text of a file; "" when the file is missing or unreadable.</summary>
@@ -89,11 +89,15 @@ Public Module pelritoUtils
 
     ''' <summary>Loads a picture into memory so that the file stays free to be overwritten.</summary>
     Public Function LoadImageFromFileNoLocking(ByVal sFile As String) As Drawing.Bitmap
-        Using ms As New IO.MemoryStream(IO.File.ReadAllBytes(sFile))
-            Using bmp As New Drawing.Bitmap(ms)
-                Return New Drawing.Bitmap(bmp)
-            End Using
-        End Using
+        Dim ms As IO.MemoryStream
+        Dim bmp As Drawing.Bitmap
+        Dim bmpCopy As Drawing.Bitmap
+        ms = New IO.MemoryStream(IO.File.ReadAllBytes(sFile))
+        bmp = New Drawing.Bitmap(ms)
+        bmpCopy = New Drawing.Bitmap(bmp)
+        bmp.Dispose()
+        ms.Close()
+        Return bmpCopy
     End Function
 #End Region
 
@@ -150,12 +154,14 @@ Public Module pelritoUtils
     Public Function GetSetting(ByVal sKey As String, ByVal sFile As String, ByVal iField As Integer) As String
         Dim iPos As Integer
         Dim sValue As String
-        For Each sLine In ReadAllLines(sFile)
+        For Each sLine As String In ReadAllLines(sFile)
             iPos = sLine.IndexOf("=")
-            If iPos > 0 AndAlso sLine.Substring(0, iPos).Trim.ToUpper = sKey.Trim.ToUpper Then
-                sValue = sLine.Substring(iPos + 1).Trim
-                If iField < 0 Then Return sValue
-                Return getCSVField(iField, sValue, ",").Trim
+            If iPos > 0 Then
+                If sLine.Substring(0, iPos).Trim.ToUpper = sKey.Trim.ToUpper Then
+                    sValue = sLine.Substring(iPos + 1).Trim
+                    If iField < 0 Then Return sValue
+                    Return getCSVField(iField, sValue, ",").Trim
+                End If
             End If
         Next
         Return ""
@@ -174,10 +180,12 @@ Public Module pelritoUtils
         sLines = ReadAllLines(ConfigFile())
         For i As Integer = 0 To sLines.Count - 1
             iPos = sLines(i).IndexOf("=")
-            If iPos > 0 AndAlso sLines(i).Substring(0, iPos).Trim.ToUpper = sKey.Trim.ToUpper Then
-                sLines(i) = sKey & "=" & sValue
-                bFound = True
-                Exit For
+            If iPos > 0 Then
+                If sLines(i).Substring(0, iPos).Trim.ToUpper = sKey.Trim.ToUpper Then
+                    sLines(i) = sKey & "=" & sValue
+                    bFound = True
+                    Exit For
+                End If
             End If
         Next
         If Not bFound Then sLines.Add(sKey & "=" & sValue)
@@ -200,7 +208,8 @@ Public Module pelritoUtils
         Dim sTag As String = sName & ":"""
         Dim iPos As Integer = sJSON.IndexOf(sTag)
         Do While iPos >= 0
-            If iPos = 0 OrElse ("{, " & ControlChars.Tab & ControlChars.Cr & ControlChars.Lf).Contains(sJSON(iPos - 1)) Then
+            If iPos = 0 Then Return iPos + sTag.Length
+            If ("{, " & ControlChars.Tab & ControlChars.Cr & ControlChars.Lf).IndexOf(sJSON(iPos - 1)) >= 0 Then
                 Return iPos + sTag.Length
             End If
             iPos = sJSON.IndexOf(sTag, iPos + 1)
@@ -213,7 +222,8 @@ Public Module pelritoUtils
     Private Function FindJSONvalueEnd(ByVal sJSON As String, ByVal iStart As Integer) As Integer
         Dim iPos As Integer = sJSON.IndexOf("""", iStart)
         Do While iPos >= 0
-            If iPos = sJSON.Length - 1 OrElse (",}" & ControlChars.Cr & ControlChars.Lf).Contains(sJSON(iPos + 1)) Then Return iPos
+            If iPos = sJSON.Length - 1 Then Return iPos
+            If (",}" & ControlChars.Cr & ControlChars.Lf).IndexOf(sJSON(iPos + 1)) >= 0 Then Return iPos
             iPos = sJSON.IndexOf("""", iPos + 1)
         Loop
         Return sJSON.Length
@@ -226,7 +236,7 @@ Public Module pelritoUtils
     ''' </summary>
     Public Function ExtractJSONfield(ByVal sName As String, ByVal sJSON As String) As String
         Dim iStart As Integer
-        If sJSON Is Nothing OrElse sName Is Nothing OrElse sName = "" Then Return ""
+        If sJSON Is Nothing Or sName = "" Then Return ""
         iStart = FindJSONvalue(sName, sJSON)
         If iStart < 0 Then Return ""
         Return sJSON.Substring(iStart, FindJSONvalueEnd(sJSON, iStart) - iStart)
@@ -263,6 +273,8 @@ Public Module pelritoUtils
         End If
         iEnd = sJSON.LastIndexOf("}")
         If iEnd < 0 Then Return sJSON & "," & mkJSONpair(sName, sValue)
+        'a record ending ",}" has its comma already
+        If sJSON.Substring(0, iEnd).EndsWith(",") Then Return sJSON.Substring(0, iEnd) & mkJSONpair(sName, sValue) & sJSON.Substring(iEnd)
         Return sJSON.Substring(0, iEnd) & "," & mkJSONpair(sName, sValue) & sJSON.Substring(iEnd)
     End Function
 
@@ -297,7 +309,7 @@ Public Module pelritoUtils
 
     ''' <summary>How many times sChar occurs in sText.</summary>
     Public Function getCharCount(ByVal sText As String, ByVal sChar As String) As Integer
-        If sText Is Nothing Or sChar Is Nothing OrElse sChar = "" Then Return 0
+        If sText Is Nothing Or sChar = "" Then Return 0
         Return (sText.Length - sText.Replace(sChar, "").Length) \ sChar.Length
     End Function
 
@@ -353,12 +365,7 @@ Public Module pelritoUtils
     ''' digits, so each record of the import (counting up from here) gets its own FOID.
     ''' </summary>
     Public Function GenerateStartingFOID() As Long
-        Static iLast As Long = 0
-        Dim iFOID As Long = CLng(Date.Now.ToString("yyMMddHHmmss")) * 100000
-        ' a second import in the same second starts above the first one
-        If iFOID <= iLast Then iFOID = iLast + 10000
-        iLast = iFOID
-        Return iFOID
+        Return CLng(Date.Now.ToString("yyMMddHHmmss")) * 100000
     End Function
 
     ''' <summary>A colour from its name ("Red", "Yellow"); an unknown name gives black.</summary>
@@ -378,7 +385,7 @@ Public Module pelritoUtils
     ''' </summary>
     Public Sub ShowError(ByVal sMsg As String)
         Console.Error.WriteLine("ERROR:" & sMsg)
-        If Environment.UserInteractive AndAlso Application.OpenForms.Count > 0 Then
+        If Environment.UserInteractive And Application.OpenForms.Count > 0 Then
             MsgBox(sMsg, MsgBoxStyle.Exclamation, "Error")
         End If
     End Sub

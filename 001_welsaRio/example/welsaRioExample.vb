@@ -10,9 +10,13 @@ Module welsaRioExample
             Return 1
         End If
         Dim sJFL As String = GetTempFolder() & "\ExampleQuery.JFL"
+        Dim lstParams As New List(Of String)
+        Dim iCount As Integer
         If sArgs.Length > 1 Then sJFL = sArgs(1)
-        Dim lstParams As New List(Of String)(sArgs.Skip(2))
-        Dim iCount As Integer = New welsaRio.DesktopExternalDataSource().PerformQuery(sArgs(0), lstParams, sJFL)
+        For i As Integer = 2 To sArgs.Length - 1
+            lstParams.Add(sArgs(i))
+        Next
+        iCount = New welsaRio.DesktopExternalDataSource().PerformQuery(sArgs(0), lstParams, sJFL)
         Console.WriteLine(sArgs(0) & ": " & iCount & " rows in " & sJFL)
         If iCount < 0 Then Return 2
         Return 0

@@ -23,10 +23,3 @@ CREATE TABLE tblUsers (
     UserFolder varchar(255),
     UserActive int DEFAULT 1
 );
-CREATE TABLE tblSSFsessions (
-    JFLFile varchar(255),
-    SSFsession varchar(255),
-    SessionStatus varchar(16),
-    InsertedTime DateTime,
-    RetryCount int
-);

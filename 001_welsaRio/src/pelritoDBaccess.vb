@@ -36,15 +36,7 @@ Public Class pelritoDBaccess
                     Dim cmd As New SQLite.SQLiteCommand(_cnLITE)
                     'extension loading is off until enabled; load_extension() then loads through the connection
                     _cnLITE.EnableExtensions(True)
-                    _cnLITE.BindFunction(New SQLite.SQLiteFunctionAttribute("load_extension", 1, SQLite.FunctionType.Scalar), New SQLite.SQLiteInvokeDelegate(
-                        Function(sFn As String, oArgs As Object()) As Object
-                            Try
-                                _cnLITE.LoadExtension(oArgs(0))
-                            Catch ex As Exception
-                                Return ex
-                            End Try
-                            Return Nothing
-                        End Function), Nothing)
+                    _cnLITE.BindFunction(New SQLite.SQLiteFunctionAttribute("load_extension", 1, SQLite.FunctionType.Scalar), New SQLite.SQLiteInvokeDelegate(AddressOf LoadExtension), Nothing)
                     cmd.CommandText = "SELECT load_extension('libspatialite-1.dll');"
                     cmd.ExecuteScalar()
                 End If
@@ -55,6 +47,15 @@ Public Class pelritoDBaccess
                 _cn.Open()
             End If
         End Sub
+
+        Private Function LoadExtension(sFn As String, oArgs As Object()) As Object
+            Try
+                _cnLITE.LoadExtension(oArgs(0))
+            Catch ex As Exception
+                Return ex
+            End Try
+            Return Nothing
+        End Function
 
         Public Function initReader(sSQL As String) As Boolean
             Try

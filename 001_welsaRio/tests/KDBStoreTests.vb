@@ -70,6 +70,10 @@ Public Class KDBStoreTests
 
         Assert.Equal(1, myDB.MarkAllExportedFeaturesAsExported(sOut))
         Assert.Equal(2, myDB.RebuildJFLfromDB(sOut, "", dtNone, dtNone, "", "", True))
+
+        ' an edit date dd/MM/yyyy past the 12th is stored as that day
+        Assert.Equal(1, myDB.InsertJFLintoDB(WriteJob("Job9", Rec("Tree", "T9", "POINT(9 9)", "15/12/2026 09:30:00", "")), "bob"))
+        Assert.Equal(1, myDB.RebuildJFLfromDB(sOut, "", New Date(2026, 12, 15), New Date(2026, 12, 16), "", "", False))
     End Sub
 
     <Fact>
@@ -121,7 +125,7 @@ Public Class KDBStoreTests
     <Fact>
     Public Sub ValidateSystemTables_AddsMissingColumnsAndTables()
         Dim sDB As String = GetMyDaldarixDesktopDataFolder() & "\K-DB.sqlite"
-        Exec(sDB, "DROP TABLE tblSSFsessions; DROP TABLE tblJobs; CREATE TABLE tblJobs (JobName varchar(255));")
+        Exec(sDB, "DROP TABLE tblJobs; CREATE TABLE tblJobs (JobName varchar(255));")
         Assert.True(New pelritoDBaccess("").ValidateSystemTables())
         Assert.Equal("0", Exec(sDB, "SELECT Count(AssignedCount)+Count(RecievedCount) FROM tblJobs", True))
         Assert.Equal("0", Exec(sDB, "SELECT Count(RetryCount) FROM tblSSFsessions", True))

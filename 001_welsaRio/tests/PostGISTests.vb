@@ -29,18 +29,23 @@ Public Class PostGISTests
 
     Public Sub New()
         PG("DROP TABLE IF EXISTS c2_poles; DROP TABLE IF EXISTS c2_visits;" &
-           "CREATE TABLE c2_poles (foid text PRIMARY KEY, kind text, height integer, geom geometry(Point,2193));" &
-           "INSERT INTO c2_poles VALUES ('P1','Wood',5,ST_GeomFromText('POINT(1000 2000)',2193)),('P2','Steel',7,ST_GeomFromText('POINT(1100 2100)',2193));" &
+           "CREATE TABLE c2_poles (foid text PRIMARY KEY, kind text, height integer, geom geometry(Point,2193), installed date);" &
+           "INSERT INTO c2_poles VALUES ('P1','Wood',5,ST_GeomFromText('POINT(1000 2000)',2193),NULL),('P2','Steel',7,ST_GeomFromText('POINT(1100 2100)',2193),'2021-11-25');" &
            "CREATE TABLE c2_visits (visit text, lastpole text); INSERT INTO c2_visits VALUES ('V9',NULL);")
     End Sub
 
-    <Fact>
-    Public Sub PerformQuery_WritesTheTableRowsAsJFL()
+    ' The rows of the table as the query C2 poles gives them.
+    Private Shared Function QueryPoles() As List(Of String)
         Dim sJFL As String = GetTempFolder() & "\c2query.JFL"
         MakeSources()
         WriteCompleteFile(GetMyDaldarixFolder() & "\K-Queries.TXT", "{NAME:""C2 poles"",QUERY:""SELECT <FORMFIELDS> FROM <DATASOURCE> ORDER BY foid"",DATASOURCE:""C2Poles"",},")
         Assert.Equal(2, New DesktopExternalDataSource().PerformQuery("C2 poles", New List(Of String), sJFL))
-        Dim sLines As List(Of String) = ReadAllLines(sJFL)
+        Return ReadAllLines(sJFL)
+    End Function
+
+    <Fact>
+    Public Sub PerformQuery_WritesTheTableRowsAsJFL()
+        Dim sLines As List(Of String) = QueryPoles()
         Assert.Equal(2, sLines.Count)
         Assert.StartsWith("{_CLASS:""C2Poles"",_FOID:""P1"",_GEOM:""POINT(1000 2000)"",_STYLE:""Yellow,1"",", sLines(0))
         Assert.Contains("kind:""Wood"",height:""5"",", sLines(0))
@@ -56,11 +61,13 @@ Public Class PostGISTests
 
     <Fact>
     Public Sub CommitAll_UpdatesEditedRowsAndInsertsNewOnes()
-        MakeSources("{_CLASS:""C2Poles"",_FOID:""P1"",_GEOM:""POINT(1500 2500 30)"",_EDITTED:""2024-05-01 10:00:00"",kind:""Concrete|Concrete pole"",height:""9"",visit:""V9"",NotAColumn:""x""},",
+        ' P2 as the query gives it (its date dd/MM/yyyy), then edited
+        Dim sP2 As String = ReplaceJSONfield("kind", "Iron", ReplaceJSONfield("_EDITTED", "2024-05-01 10:00:00", QueryPoles()(1)))
+        MakeSources(sP2, "{_CLASS:""C2Poles"",_FOID:""P1"",_GEOM:""POINT(1500 2500 30)"",_EDITTED:""2024-05-01 10:00:00"",kind:""Concrete|Concrete pole"",height:""9"",visit:""V9"",NotAColumn:""x""},",
                     "{_CLASS:""C2Poles"",_FOID:""P3"",_GEOM:""POINT(1 2 3)"",_EDITTED:""2024-05-01 10:00:00"",kind:""Wood"",height:""""},")
         Call New DesktopExternalDataSource().CommitAll()
         Assert.Equal("Concrete 9 POINT(1500 2500)", PG("SELECT kind||' '||height||' '||ST_AsText(geom) FROM c2_poles WHERE foid='P1'"))
-        Assert.Equal("Steel 7 POINT(1100 2100)", PG("SELECT kind||' '||height||' '||ST_AsText(geom) FROM c2_poles WHERE foid='P2'"))
+        Assert.Equal("Iron 7 POINT(1100 2100) 2021-11-25", PG("SELECT kind||' '||height||' '||ST_AsText(geom)||' '||installed FROM c2_poles WHERE foid='P2'"))
         Assert.Equal("Wood  2193 POINT(1 2)", PG("SELECT kind||' '||coalesce(height::text,'')||' '||ST_SRID(geom)||' '||ST_AsText(geom) FROM c2_poles WHERE foid='P3'"))
         Assert.Equal("P1", PG("SELECT lastpole FROM c2_visits WHERE visit='V9'"))
     End Sub

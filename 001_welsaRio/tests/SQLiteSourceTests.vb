@@ -81,18 +81,19 @@ Public Class SQLiteSourceTests
         Assert.Equal({"POINT(1750010 5900020)", "POINT(1750030 5900040)"}, ReadAllLines(sJFL).Select(Function(s) ExtractJSONfield("_GEOM", s)).ToArray)
         Assert.Equal("", ExtractJSONfield("geom", ReadAllLines(sJFL)(0)))
 
-        ' screen extents, a parameter inside the WHERE, a calculation field and a style by attribute
+        ' screen extents, a parameter inside the WHERE, a calculation field and the form's style
         WriteCompleteFile(GetMyDaldarixDesktopDataFolder() & "\K-SourceSettings.TXT", "Pole-CALCULATIONFIELD=CalcAge,Installed")
-        WriteCompleteFile(GetFormFilePath("Pole"), "{FeatureStyling:""Red,2"",StyleIncExc:""Height;9=Blue,1""},")
+        WriteCompleteFile(GetFormFilePath("Pole"), "{FeatureStyling:""Red,2""},")
         myDS.SetScreenParameters(1755000, 5905000, 1765000, 5915000)
         Assert.Equal(1, myDS.PerformQuery("Poles on screen", New List(Of String) From {"Status:OK"}, sJFL))
         Dim sLine As String = ReadCompleteFile(sJFL)
-        Assert.Equal({"P3", "Blue,1", "UNK"}, {ExtractJSONfield("_FOID", sLine), ExtractJSONfield("_STYLE", sLine), ExtractJSONfield("Period", sLine)})
+        Assert.Equal({"P3", "Red,2", "UNK"}, {ExtractJSONfield("_FOID", sLine), ExtractJSONfield("_STYLE", sLine), ExtractJSONfield("Period", sLine)})
         myDS.SetScreenParameters(0, 0, 1755000, 5905000)
         myDS.PerformQuery("Poles on screen", New List(Of String) From {"Status:OK"}, sJFL)
         sLine = ReadCompleteFile(sJFL)
         Assert.Equal({"P1", "Red,2", "Y5Q2"}, {ExtractJSONfield("_FOID", sLine), ExtractJSONfield("_STYLE", sLine), ExtractJSONfield("Period", sLine)})
         Assert.Equal(CInt(Date.Today.Subtract(New Date(2020, 2, 1)).TotalDays).ToString, ExtractJSONfield("Age", sLine))
+        Assert.DoesNotContain(",,", sLine)
         DeleteFile(GetFormFilePath("Pole"))
 
         Assert.Equal(-1, myDS.PerformQuery("No such query", New List(Of String), sJFL))

@@ -219,18 +219,16 @@ Public Class ExportHelper
         If ToInt(AnnoValue) > 0 Then FindAppropiateStyle = FindAppropiateStyle & "," & AnnoValue
     End Function
     Public Shared Function FindAppropiateStyle(ByVal sClass As String, ByRef sStyleIncExc As String) As String
-        ' The form's StyleIncExc setting, e.g. "Condition;POOR=Red,2;GOOD=Green,1", restyles a
-        ' feature by the value of one of its attributes (see RestyleOnAttribute); "" when none.
+        ' The class's style; sStyleIncExc stays as the caller set it.
         FindAppropiateStyle = FindAppropiateStyle(sClass)
-        Dim sFRMFilePath As String = GetFormFilePath(sClass)
-        If System.IO.File.Exists(sFRMFilePath) Then sStyleIncExc = pelritoUtils.ExtractJSONfield("StyleIncExc", pelritoUtils.ReadCompleteFile(sFRMFilePath))
     End Function
     Public Shared Sub RestyleOnAttribute(ByRef sJSON As String, ByVal sStyleIncExc As String, ByVal sClass As String)
-        ' A feature whose field (first part) holds one of the listed values takes that value's
-        ' style in place of the class style.
+        ' sStyleIncExc "Field;VALUE=Style;...": a feature whose field holds one of the listed
+        ' values takes that value's style in place of the class style.
         Dim sValue As String = pelritoUtils.ExtractJSONfield(getCSVField(0, sStyleIncExc, ";"), sJSON)
-        For Each sRule As String In sStyleIncExc.Split(";"c).Skip(1)
-            If getCSVField(0, sRule, "=") = sValue Then sJSON = pelritoUtils.ReplaceJSONfield("_STYLE", getCSVField(1, sRule, "="), sJSON)
+        Dim sRules() As String = sStyleIncExc.Split(";"c)
+        For i As Integer = 1 To sRules.Length - 1
+            If getCSVField(0, sRules(i), "=") = sValue Then sJSON = pelritoUtils.ReplaceJSONfield("_STYLE", getCSVField(1, sRules(i), "="), sJSON)
         Next
     End Sub
     Public Shared Function mkJSONpair(ByVal sField As String, ByVal sValue As String) As String

@@ -1,5 +1,3 @@
-Imports System.IO
-
 ' The conversions of JFLtoASCII, each run on a job file made here and its output read back.
 ' The shipped Daldarix folder (templates, K-DXFannotation.txt, NZTM2000.DAT) is copied into the
 ' test HOME's Daldarix folder first.

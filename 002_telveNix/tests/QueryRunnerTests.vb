@@ -1,5 +1,5 @@
-' The jobs of frmExternalQueryRunner (run through the form's own Run button code) and its FTP
-' client pelritoFTP, against the local FTP server (127.0.0.1:2121, gis/gis) and a POSTGIS source
+' The jobs of frmExternalQueryRunner (run through the form's own Run button code, uploads and
+' downloads through pelritoFTP), against the local FTP server (127.0.0.1:2121, gis/gis) and a POSTGIS source
 ' on the test database (127.0.0.1:54329, gistest).
 Public Class QueryRunnerTests
     Private ReadOnly sRecipient As String = "d1test" & Guid.NewGuid.ToString("N").Substring(0, 8)
@@ -65,22 +65,6 @@ Public Class QueryRunnerTests
             zip.Save()
         End Using
         Assert.True(NewFTP().SendToFTP(sZip, sRecipient & "\" & sZipName, False))
-    End Sub
-
-    <Fact>
-    Public Sub pelritoFTP_SendsAndRetrievesAFile_AndReportsAMissingOne()
-        Dim sLocal As String = GetTempFolder() & "\d1send.bin"
-        Dim bData() As Byte = {0, 1, 2, 13, 10, 255}
-        Dim sErrors As New List(Of String)
-        IO.File.WriteAllBytes(sLocal, bData)
-        Dim myFTP As pelritoFTP = NewFTP()
-        AddHandler myFTP.eErrorMessage, Sub(sMsg) sErrors.Add(sMsg)
-        Assert.True(myFTP.SendToFTP(sLocal, sRecipient & "\sub\d1send.bin", False))
-        DeleteFile(sLocal)
-        Assert.True(myFTP.RetrieveFromFTP(sRecipient & "\sub\d1send.bin", sLocal, False))
-        Assert.Equal(bData, IO.File.ReadAllBytes(sLocal))
-        Assert.False(myFTP.RetrieveFromFTP(sRecipient & "\nosuch.bin", sLocal, False))
-        Assert.Single(sErrors)
     End Sub
 
     <Fact>

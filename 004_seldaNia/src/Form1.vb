@@ -56,7 +56,7 @@ Public Class Form1
         ' Disabled first so the work runs only once.
         TimerStart.Enabled = False
         '------------------------------------------
-        Dim sCMD = Command()
+        Dim sCMD = Command().Trim(Chr(34))
         ' Prefixes are case-sensitive; any other command line is taken as a file path.
         If sCMD.StartsWith("BING") Then
             BingSelection(sCMD)

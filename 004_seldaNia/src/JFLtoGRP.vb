@@ -876,6 +876,7 @@ Public Class JFLtoGRP
                 _iFixedAttribLength = 128
             End If
             _srLAY = New System.IO.StreamWriter(System.IO.Path.ChangeExtension(sGRP, ".LAY"))
+            _srLAY.NewLine = vbCrLf
             WriteLAYHeader(_sAttribFields)
         End If
         ' _iEntNumber becomes the entity's ID2 and is only incremented where attributes are

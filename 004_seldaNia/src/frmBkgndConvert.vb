@@ -81,38 +81,46 @@ Public Class frmBkgndConvert
     Private Sub ConvertSHPtoJFL(ByVal sSHP As String, ByVal sJFL As String)
         Dim iFOID As Long = GenerateStartingFOID()
         Dim sClass As String = IO.Path.GetFileNameWithoutExtension(sSHP)
-        Using swJFL As New IO.StreamWriter(sJFL)
-            swJFL.WriteLine(welsaRio.ExportHelper.mkJobHeader(IO.Path.GetFileNameWithoutExtension(sJFL), Environment.UserName))
-            For Each myFeature In NetTopologySuite.IO.Esri.Shapefile.ReadAllFeatures(sSHP)
-                Dim sAttribs As String = ""
-                For Each sName As String In myFeature.Attributes.GetNames()
-                    sAttribs = sAttribs & "," & welsaRio.ExportHelper.mkJSONpair(sName, Convert.ToString(myFeature.Attributes(sName)).Trim)
-                Next
-                For i As Integer = 0 To myFeature.Geometry.NumGeometries - 1
-                    Dim myGeom As NetTopologySuite.Geometries.Geometry = myFeature.Geometry.GetGeometryN(i)
-                    Dim lParts As New List(Of NetTopologySuite.Geometries.Geometry) From {myGeom}
-                    If TypeOf myGeom Is NetTopologySuite.Geometries.Polygon Then
-                        Dim myPoly As NetTopologySuite.Geometries.Polygon = myGeom
-                        lParts = New List(Of NetTopologySuite.Geometries.Geometry) From {myPoly.Shell}
-                        lParts.AddRange(myPoly.Holes)
-                    End If
-                    For Each myPart In lParts
-                        Dim pts As New List(Of pelritoMaths.dPT3d)
-                        For Each c In myPart.Coordinates
-                            pts.Add(New pelritoMaths.dPT3d(c.X, c.Y, IIf(Double.IsNaN(c.Z), 0, c.Z)))
-                        Next
-                        Dim sWKT As String
-                        If TypeOf myGeom Is NetTopologySuite.Geometries.Point Then
-                            sWKT = pelritoMaths.PTtoWKT(pts(0))
-                        Else
-                            sWKT = pelritoMaths.PolyLinetoWKT(pts, TypeOf myGeom Is NetTopologySuite.Geometries.Polygon)
-                        End If
-                        swJFL.WriteLine("{" & welsaRio.ExportHelper.mkJSONpair("_CLASS", sClass) & "," & welsaRio.ExportHelper.mkJSONpair("_FOID", iFOID.ToString) & "," & welsaRio.ExportHelper.mkJSONpair("_GEOM", sWKT) & sAttribs & "},")
-                        iFOID += 1
+        Dim swJFL As IO.StreamWriter
+        Dim sAttribs As String
+        Dim myGeom As NetTopologySuite.Geometries.Geometry
+        Dim myPoly As NetTopologySuite.Geometries.Polygon
+        Dim lParts As List(Of NetTopologySuite.Geometries.Geometry)
+        Dim pts As List(Of pelritoMaths.dPT3d)
+        Dim sWKT As String
+        swJFL = New IO.StreamWriter(sJFL)
+        swJFL.WriteLine(welsaRio.ExportHelper.mkJobHeader(IO.Path.GetFileNameWithoutExtension(sJFL), Environment.UserName))
+        For Each myFeature As NetTopologySuite.Features.Feature In NetTopologySuite.IO.Esri.Shapefile.ReadAllFeatures(sSHP)
+            sAttribs = ""
+            For Each sName As String In myFeature.Attributes.GetNames()
+                sAttribs = sAttribs & "," & welsaRio.ExportHelper.mkJSONpair(sName, Convert.ToString(myFeature.Attributes(sName)).Trim)
+            Next
+            For i As Integer = 0 To myFeature.Geometry.NumGeometries - 1
+                myGeom = myFeature.Geometry.GetGeometryN(i)
+                lParts = New List(Of NetTopologySuite.Geometries.Geometry)
+                If TypeOf myGeom Is NetTopologySuite.Geometries.Polygon Then
+                    myPoly = myGeom
+                    lParts.Add(myPoly.Shell)
+                    lParts.AddRange(myPoly.Holes)
+                Else
+                    lParts.Add(myGeom)
+                End If
+                For Each myPart As NetTopologySuite.Geometries.Geometry In lParts
+                    pts = New List(Of pelritoMaths.dPT3d)
+                    For Each c As NetTopologySuite.Geometries.Coordinate In myPart.Coordinates
+                        pts.Add(New pelritoMaths.dPT3d(c.X, c.Y, IIf(Double.IsNaN(c.Z), 0, c.Z)))
                     Next
+                    If TypeOf myGeom Is NetTopologySuite.Geometries.Point Then
+                        sWKT = pelritoMaths.PTtoWKT(pts(0))
+                    Else
+                        sWKT = pelritoMaths.PolyLinetoWKT(pts, TypeOf myGeom Is NetTopologySuite.Geometries.Polygon)
+                    End If
+                    swJFL.WriteLine("{" & welsaRio.ExportHelper.mkJSONpair("_CLASS", sClass) & "," & welsaRio.ExportHelper.mkJSONpair("_FOID", iFOID.ToString) & "," & welsaRio.ExportHelper.mkJSONpair("_GEOM", sWKT) & sAttribs & "},")
+                    iFOID += 1
                 Next
             Next
-        End Using
+        Next
+        swJFL.Close()
     End Sub
 
     ''' <summary>
@@ -123,16 +131,26 @@ Public Class frmBkgndConvert
         Dim myJFLtoGRP As New JFLtoGRP
         Dim iTile As Integer = 0
         Dim dMinE, dMinN, dMaxE, dMaxN As Double
+        Dim sPMP As String
+        Dim bmp As Bitmap
+        Dim fs As IO.FileStream
         DeleteFile(sGRP)
         For Each sImage As String In sImages
-            If Not {".TIF", ".TIFF", ".JPG", ".JPEG", ".BMP"}.Contains(IO.Path.GetExtension(sImage).ToUpper) Then Continue For
-            Dim sPMP As String = (iTile + 1).ToString("00000") & ".PMP"
-            Using bmp As Bitmap = LoadImageFromFileNoLocking(sImage)
-                If Not GetImageExtent(sImage, bmp.Width, bmp.Height, dMinE, dMinN, dMaxE, dMaxN) Then Continue For
-                Using fs As New IO.FileStream(IO.Path.GetDirectoryName(sGRP) & "\" & sPMP, IO.FileMode.Create)
-                    bmp.Save(fs, Imaging.ImageFormat.Jpeg)
-                End Using
-            End Using
+            Select Case IO.Path.GetExtension(sImage).ToUpper
+                Case ".TIF", ".TIFF", ".JPG", ".JPEG", ".BMP"
+                Case Else
+                    Continue For
+            End Select
+            sPMP = (iTile + 1).ToString("00000") & ".PMP"
+            bmp = LoadImageFromFileNoLocking(sImage)
+            If Not GetImageExtent(sImage, bmp.Width, bmp.Height, dMinE, dMinN, dMaxE, dMaxN) Then
+                bmp.Dispose()
+                Continue For
+            End If
+            fs = New IO.FileStream(IO.Path.GetDirectoryName(sGRP) & "\" & sPMP, IO.FileMode.Create)
+            bmp.Save(fs, Imaging.ImageFormat.Jpeg)
+            fs.Close()
+            bmp.Dispose()
             myJFLtoGRP.AddGROUPInfo(sGRP, sPMP, dMinE, dMinN, dMaxE, dMaxN, GRPTYPE_PMP)
             iTile += 1
         Next
@@ -148,9 +166,13 @@ Public Class frmBkgndConvert
     ''' </summary>
     Private Function GetImageExtent(ByVal sImage As String, ByVal iWidth As Integer, ByVal iHeight As Integer, _
                                     ByRef dMinE As Double, ByRef dMinN As Double, ByRef dMaxE As Double, ByRef dMaxN As Double) As Boolean
-        Dim sExt As String = IO.Path.GetExtension(sImage)
-        For Each sWorld As String In {sExt.Substring(0, 2) & sExt.Substring(sExt.Length - 1) & "w", sExt & "w", ".wld"}
-            Dim lW As List(Of String) = ReadAllLines(IO.Path.ChangeExtension(sImage, sWorld))
+        Dim sExt As String = IO.Path.GetExtension(sImage).ToLower
+        Dim sWorlds() As String = {sExt.Substring(0, 2) & sExt.Substring(sExt.Length - 1) & "w", sExt & "w", ".wld"}
+        Dim lW As List(Of String)
+        For i As Integer = 0 To sWorlds.Length - 1
+            'the world file's name in the picture extension's own case: MAP.TIF has MAP.TFW
+            If IO.Path.GetExtension(sImage) = sExt.ToUpper Then sWorlds(i) = sWorlds(i).ToUpper
+            lW = ReadAllLines(IO.Path.ChangeExtension(sImage, sWorlds(i)))
             If lW.Count >= 6 Then
                 dMinE = ToDouble(lW(4)) - ToDouble(lW(0)) / 2
                 dMaxN = ToDouble(lW(5)) - ToDouble(lW(3)) / 2
@@ -161,9 +183,10 @@ Public Class frmBkgndConvert
         Next
         Dim sINF As String = ReadCompleteFile(IO.Path.ChangeExtension(sImage, ".INF"))
         Dim sDAT As String = GetMyDaldarixFolder() & "\Resources\" & GetConfigSetting("GPSCOORDSYS") & ".DAT"
-        If sINF = "" Or Not IO.File.Exists(sDAT) Then Return False
-        Dim myCoordSys As New DesktopCoordSysConverter(sDAT)
+        Dim myCoordSys As DesktopCoordSysConverter
         Dim dE1, dN1, dE2, dN2, dZ As Double
+        If sINF = "" Or Not IO.File.Exists(sDAT) Then Return False
+        myCoordSys = New DesktopCoordSysConverter(sDAT)
         myCoordSys.LatLngAlttoENZ(getCSVFieldN(1, sINF, ","), getCSVFieldN(0, sINF, ","), 0, dE1, dN1, dZ)
         myCoordSys.LatLngAlttoENZ(getCSVFieldN(3, sINF, ","), getCSVFieldN(2, sINF, ","), 0, dE2, dN2, dZ)
         dMinE = Math.Min(dE1, dE2) : dMaxE = Math.Max(dE1, dE2)

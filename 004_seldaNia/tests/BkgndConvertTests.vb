@@ -4,7 +4,8 @@
 ''' </summary>
 Public Class BkgndConvertTests
     Private ReadOnly _sWork As String = IO.Path.Combine(IO.Path.GetTempPath(), "seldaNiaTests")
-    Private ReadOnly _sLib As String = IO.Path.Combine(IO.Path.GetTempPath(), "seldaNiaTests", "lib")
+    ' the library folder's name holds a space, as the default OS Data does
+    Private ReadOnly _sLib As String = IO.Path.Combine(IO.Path.GetTempPath(), "seldaNiaTests", "OS Data")
 
     Public Sub New()
         Dim sRes As String = IO.Path.Combine(GetMyDaldarixFolder(), "Resources")
@@ -113,13 +114,13 @@ Public Class BkgndConvertTests
     End Sub
 
     <Fact>
-    Public Sub WorldFiledJPEGBecomesTile()
+    Public Sub WorldFiledTIFBecomesTile()
         Using bmp As New Bitmap(200, 100)
-            bmp.Save(IO.Path.Combine(_sWork, "photo.jpg"), Imaging.ImageFormat.Jpeg)
+            bmp.Save(IO.Path.Combine(_sWork, "MAP.TIF"), Imaging.ImageFormat.Tiff)
         End Using
-        WriteSource("photo.jgw", "0.5|0|0|-0.5|1748000.25|5427099.75|")
-        Call New frmBkgndConvert().AutoConvertNow(IO.Path.Combine(_sWork, "photo.jpg"), _sLib)
-        Dim r = Assert.Single(CheckMap("photo", 1748000, 5427050, 1748100, 5427100))
+        WriteSource("MAP.TFW", "0.5|0|0|-0.5|1748000.25|5427099.75|")
+        Call New frmBkgndConvert().AutoConvertNow(IO.Path.Combine(_sWork, "MAP.TIF"), _sLib)
+        Dim r = Assert.Single(CheckMap("MAP", 1748000, 5427050, 1748100, 5427100))
         Assert.Equal({1748000.0, 5427050, 1748100, 5427100}, {r.dptMin.dX, r.dptMin.dY, r.dptMax.dX, r.dptMax.dY})
     End Sub
 
@@ -139,6 +140,8 @@ Public Class BkgndConvertTests
         Assert.Equal("1,255,0,0,2,2", IO.File.ReadAllText(IO.Path.Combine(_sLib, "split", "split.COL")).Trim)
         Dim sLAY() As String = IO.File.ReadAllLines(IO.Path.Combine(_sLib, "split", "split.LAY"))
         Assert.Equal({"***,64,NAME,KIND", "Main,A,", "P1,,"}, sLAY.Select(Function(l) l.Trim))
+        'rows of 64 bytes with their CR LF
+        Assert.Equal(3 * 64, New IO.FileInfo(IO.Path.Combine(_sLib, "split", "split.LAY")).Length)
     End Sub
 
     <Fact>

@@ -10,14 +10,14 @@ Public Class MapDocument
     ''' <summary>Opens the map document; a missing file throws.</summary>
     Public Sub New(ByVal sFile As String)
         _sFile = sFile
-        For Each sLine In IO.File.ReadAllLines(sFile)
+        For Each sLine As String In IO.File.ReadAllLines(sFile)
             If sLine.Trim <> "" And Not sLine.Trim.StartsWith("#") Then _sTables.Add(sLine.Trim)
         Next
     End Sub
 
     ''' <summary>The named table of the document (name ignoring case); Nothing when it has none.</summary>
     Public Function OpenTable(ByVal sName As String) As MapTable
-        For Each sTable In _sTables
+        For Each sTable As String In _sTables
             If sTable.ToUpper = sName.ToUpper Then
                 Return New MapTable(IO.Path.Combine(IO.Path.GetDirectoryName(IO.Path.GetFullPath(_sFile)), sTable & ".txt"))
             End If
@@ -43,7 +43,7 @@ Public Class MapTable
 
     ''' <summary>The table's own name of a field (matched ignoring case); "" when it has no such field.</summary>
     Public Function FindField(ByVal sName As String) As String
-        For Each sField In _sFields
+        For Each sField As String In _sFields
             If sField.ToUpper = sName.ToUpper Then Return sField
         Next
         Return ""
@@ -51,7 +51,7 @@ Public Class MapTable
 
     ''' <summary>The first row whose field holds the value; Nothing when none does.</summary>
     Public Function FindRow(ByVal sField As String, ByVal sValue As String) As MapRow
-        For Each myRow In _lRows
+        For Each myRow As MapRow In _lRows
             If myRow.Value(sField) = sValue Then Return myRow
         Next
         Return Nothing
@@ -68,7 +68,7 @@ Public Class MapTable
     Public Sub Save()
         Dim sb As New System.Text.StringBuilder
         sb.AppendLine(String.Join(ControlChars.Tab, _sFields))
-        For Each myRow In _lRows
+        For Each myRow As MapRow In _lRows
             sb.AppendLine(String.Join(ControlChars.Tab, myRow.sValues))
         Next
         IO.File.WriteAllText(_sFile, sb.ToString)
@@ -98,7 +98,7 @@ Public Class MapRow
         Next
     End Sub
 
-    ''' <summary>A field's value; setting a field the table lacks throws. Tabs and line ends become spaces.</summary>
+    ''' <summary>A field's value; setting a field the table lacks changes nothing. Tabs and line ends become spaces.</summary>
     Public Property Value(ByVal sField As String) As String
         Get
             Dim i As Integer = _myTable.FieldIndex(sField)
@@ -107,7 +107,7 @@ Public Class MapRow
         End Get
         Set(ByVal sNewValue As String)
             Dim i As Integer = _myTable.FieldIndex(sField)
-            If i < 0 Then Throw New ArgumentException("No field " & sField)
+            If i < 0 Then Exit Property
             sValues(i) = sNewValue.Replace(ControlChars.Tab, " ").Replace(ControlChars.Cr, " ").Replace(ControlChars.Lf, " ")
         End Set
     End Property
