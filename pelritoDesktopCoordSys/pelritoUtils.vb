@@ -316,9 +316,10 @@ Public Module pelritoUtils
     ''' <summary>A whole number from text; a decimal is cut to its whole part; bad text gives 0.</summary>
     Public Function ToInt(ByVal sValue As String) As Integer
         Dim iValue As Integer
+        Dim dValue As Double
         If sValue Is Nothing Then Return 0
         If Integer.TryParse(sValue.Trim, Globalization.NumberStyles.Integer, Globalization.CultureInfo.InvariantCulture, iValue) Then Return iValue
-        Dim dValue As Double = ToDouble(sValue)
+        dValue = ToDouble(sValue)
         If dValue > Integer.MaxValue Or dValue < Integer.MinValue Then Return 0
         Return CInt(Math.Truncate(dValue))
     End Function
