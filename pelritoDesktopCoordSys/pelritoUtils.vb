@@ -152,19 +152,22 @@ Public Module pelritoUtils
     ''' A missing file, key or part gives "".
     ''' </summary>
     Public Function GetSetting(ByVal sKey As String, ByVal sFile As String, ByVal iField As Integer) As String
-        Dim iPos As Integer
         Dim sValue As String
         For Each sLine As String In ReadAllLines(sFile)
-            iPos = sLine.IndexOf("=")
-            If iPos > 0 Then
-                If sLine.Substring(0, iPos).Trim.ToUpper = sKey.Trim.ToUpper Then
-                    sValue = sLine.Substring(iPos + 1).Trim
-                    If iField < 0 Then Return sValue
-                    Return getCSVField(iField, sValue, ",").Trim
-                End If
+            If isSettingLine(sLine, sKey) Then
+                sValue = sLine.Substring(sLine.IndexOf("=") + 1).Trim
+                If iField < 0 Then Return sValue
+                Return getCSVField(iField, sValue, ",").Trim
             End If
         Next
         Return ""
+    End Function
+
+    ' True when sLine is the KEY=VALUE line of sKey (keys match ignoring case)
+    Private Function isSettingLine(ByVal sLine As String, ByVal sKey As String) As Boolean
+        Dim iPos As Integer = sLine.IndexOf("=")
+        If iPos < 1 Then Return False
+        Return sLine.Substring(0, iPos).Trim.ToUpper = sKey.Trim.ToUpper
     End Function
 
     ''' <summary>A setting of K-Config.TXT (in the Daldarix folder); "" when not set.</summary>
@@ -175,17 +178,13 @@ Public Module pelritoUtils
     ''' <summary>Sets KEY=VALUE in K-Config.TXT, replacing the key's line or adding one.</summary>
     Public Function SetConfigSetting(ByVal sKey As String, ByVal sValue As String) As Boolean
         Dim sLines As List(Of String)
-        Dim iPos As Integer
         Dim bFound As Boolean = False
         sLines = ReadAllLines(ConfigFile())
         For i As Integer = 0 To sLines.Count - 1
-            iPos = sLines(i).IndexOf("=")
-            If iPos > 0 Then
-                If sLines(i).Substring(0, iPos).Trim.ToUpper = sKey.Trim.ToUpper Then
-                    sLines(i) = sKey & "=" & sValue
-                    bFound = True
-                    Exit For
-                End If
+            If isSettingLine(sLines(i), sKey) Then
+                sLines(i) = sKey & "=" & sValue
+                bFound = True
+                Exit For
             End If
         Next
         If Not bFound Then sLines.Add(sKey & "=" & sValue)
@@ -266,6 +265,7 @@ Public Module pelritoUtils
     Public Function ReplaceJSONfield(ByVal sName As String, ByVal sValue As String, ByVal sJSON As String) As String
         Dim iStart As Integer
         Dim iEnd As Integer
+        Dim sSep As String
         iStart = FindJSONvalue(sName, sJSON)
         If iStart >= 0 Then
             iEnd = FindJSONvalueEnd(sJSON, iStart)
@@ -274,8 +274,8 @@ Public Module pelritoUtils
         iEnd = sJSON.LastIndexOf("}")
         If iEnd < 0 Then Return sJSON & "," & mkJSONpair(sName, sValue)
         'a record ending ",}" has its comma already
-        If sJSON.Substring(0, iEnd).EndsWith(",") Then Return sJSON.Substring(0, iEnd) & mkJSONpair(sName, sValue) & sJSON.Substring(iEnd)
-        Return sJSON.Substring(0, iEnd) & "," & mkJSONpair(sName, sValue) & sJSON.Substring(iEnd)
+        sSep = IIf(sJSON.Substring(0, iEnd).EndsWith(","), "", ",")
+        Return sJSON.Substring(0, iEnd) & sSep & mkJSONpair(sName, sValue) & sJSON.Substring(iEnd)
     End Function
 
     ''' <summary>mkJSONpair("Name","x") gives Name:"x".</summary>
