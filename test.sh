@@ -11,6 +11,7 @@ fi
 bash services.sh start
 trap 'bash services.sh stop' EXIT
 dotnet build GisSuite.slnx -v q -nologo
+unset LC_ALL
 export MONO_IOMAP=all LANG=en_GB.UTF-8
 export LD_LIBRARY_PATH="$PWD/stubs/spatialite/bin${LD_LIBRARY_PATH:+:$LD_LIBRARY_PATH}"
 TESTHOME=$(mktemp -d)

@@ -21,10 +21,6 @@ Namespace Global.pelrito
                     Return -1
                 End If
                 sFOIDField = myTable.FindField("FOID")
-                If sFOIDField = "" Then
-                    clsJFLtoPostGIS.AddLogEntry("Errors Committing " & sClass & ":No FOID field in " & sTable)
-                    Return -1
-                End If
                 sShapeField = myTable.FindField("SHAPE")
                 For Each sLine As String In ReadAllLines(sJFL)
                     If Not clsJFLtoPostGIS.isRecordToCommit(sLine, sClass) Then Continue For

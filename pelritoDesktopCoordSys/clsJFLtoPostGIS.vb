@@ -64,14 +64,14 @@ Namespace Global.pelrito
                 cmd = New Npgsql.NpgsqlCommand(sSQL, cn)
                 oResult = cmd.ExecuteScalar
                 cn.Close()
+                If oResult Is Nothing Then Return 0
+                If IsDBNull(oResult) Then Return 0
+                Return CInt(oResult)
             Catch ex As Exception
                 If Not cn Is Nothing Then cn.Close()
                 AddLogEntry("PostGIS SimpleQuery Err:" & sSQL & " (" & ex.Message & ")")
                 Return -1
             End Try
-            If oResult Is Nothing Then Return 0
-            If IsDBNull(oResult) Then Return 0
-            Return CInt(oResult)
         End Function
 
         ''' <summary>The rows as name:value(TAB)... lines.</summary>

@@ -98,7 +98,7 @@ Public Class MapRow
         Next
     End Sub
 
-    ''' <summary>A field's value; setting a field the table lacks changes nothing. Tabs and line ends become spaces.</summary>
+    ''' <summary>A field's value; setting a field the table lacks fails at the index. Tabs and line ends become spaces.</summary>
     Public Property Value(ByVal sField As String) As String
         Get
             Dim i As Integer = _myTable.FieldIndex(sField)
@@ -107,7 +107,6 @@ Public Class MapRow
         End Get
         Set(ByVal sNewValue As String)
             Dim i As Integer = _myTable.FieldIndex(sField)
-            If i < 0 Then Exit Property
             sValues(i) = sNewValue.Replace(ControlChars.Tab, " ").Replace(ControlChars.Cr, " ").Replace(ControlChars.Lf, " ")
         End Set
     End Property
