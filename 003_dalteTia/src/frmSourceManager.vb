@@ -60,6 +60,8 @@ Public Class frmSourceManager
                 Label9.Text = "(eg mySchema.tree)"
 
         End Select
+        ' A new source has no stored definition to test until it is saved.
+        If txtNewSource.Visible = True Then lnkTest.Enabled = False
     End Sub
     Private Sub CreateStartupSources()
         Dim sFile As String
@@ -255,7 +257,7 @@ Public Class frmSourceManager
         txtNewSource.Visible = False
         cboDataSources.Visible = True
         btnCancel.Visible = False
-        lnkTest.Enabled = True
+        lnkTest.Enabled = (cboSourceType.SelectedIndex <> 2)
     End Sub
     Private Sub cboDataSources_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cboDataSources.SelectedIndexChanged
         ' Any entry whose text begins with "<" is treated as the new-source placeholder.
@@ -300,7 +302,7 @@ Public Class frmSourceManager
             btnCancel.Visible = False
             txtNewSource.Visible = False
             cboDataSources.Visible = True
-            lnkTest.Enabled = True
+            lnkTest.Enabled = (cboSourceType.SelectedIndex <> 2)
 
             LoadDataSources()
         End If

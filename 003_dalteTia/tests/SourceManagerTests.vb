@@ -97,6 +97,7 @@ Public Class SourceManagerTests
         Assert.True(Ctl(frm, "txtNewSource").Visible)
         Ctl(frm, "txtNewSource").Text = "Valves"
         Ctl(frm, "cboSourceType").SelectedIndex = 3
+        Assert.False(Ctl(frm, "lnkTest").Enabled)
         Ctl(frm, "txtPostGISconnection").Text = "/tmp/v.postgisconnection"
         Ctl(frm, "txtTable").Text = "valve"
         Handler(frm, "btnSave_Click")
