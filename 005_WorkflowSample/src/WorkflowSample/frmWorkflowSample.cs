@@ -93,6 +93,7 @@ namespace WorkflowSample
             IPAddress ipAddress = ipHostInfo.AddressList[0];
             Socket sender = new Socket(ipAddress.AddressFamily,
                     SocketType.Stream, ProtocolType.Tcp);
+            sender.Close();
         }
 
 
@@ -386,11 +387,11 @@ namespace WorkflowSample
                 // input folder is taken from the first file only.
                 string filePathFolder = Path.GetDirectoryName(filePath[0]);
                 export.SetInputFolder(filePathFolder);
+                bAdded = true;
                 foreach (string tempfilePath in filePath)
                 {
-                    // Only the result of the last AddInputFile call is kept, so an earlier failure
-                    // is hidden if the last add succeeds.
-                    bAdded = export.AddInputFile(tempfilePath);
+                    // Any file that fails to be added makes the whole add fail.
+                    bAdded &= export.AddInputFile(tempfilePath);
                 }
             }
             catch
