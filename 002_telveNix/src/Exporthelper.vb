@@ -151,6 +151,7 @@ Public Class ExportHelper
                 If sLine Is Nothing Then Exit Do
                 sFieldName = ExtractJSONfield("FieldName", sLine)
                 If sFieldName <> "" Then
+                    iFieldDecs = 0
                     sFieldType = ExtractJSONfield("FieldType", sLine)
                     iFieldLength = ToInt(ExtractJSONfield("FieldLength", sLine))
                     ' Photo and Sketch fields hold a file name, so they become 99-character
