@@ -685,10 +685,9 @@ skipfield:
 
 
             ' Clean out all the arrayed fields in poles not met as array entries ( e.g. only 1 pole present, but array of up to 9 in template)
-            If iField > 1 And Not JSONList Is Nothing Then
-                ' This runs only when at least two poles were seen. It clears slots up to 9 using
-                ' the field names of the last record that has a class. With a single pole, its
-                ' {name_2} and higher placeholders stay in the output.
+            If iField > 0 And Not JSONList Is Nothing Then
+                ' This runs when at least one pole was seen. It clears slots up to 9 using the
+                ' field names of the last record that has a class.
                 While iField < iMaxPole
                     iField += 1
                     For Each sFieldName In JSONList
@@ -1276,7 +1275,7 @@ skipfield:
         Dim sJSONNode As String
         Dim iPos As Integer
 
-        If Not IO.File.Exists(sLOG) Then Return False
+        If Not IO.File.Exists(sLOG) Then Return ""
         sr = New StreamReader(sLOG)
         sLine = ""
         sNodeNme = ""
@@ -1303,7 +1302,7 @@ skipfield:
         sr.Close()
 
         ' "LINESTRING(" is 11 characters, so any single point pushes the length past 20.
-        If sStartLine.Length < 20 Then Return False
+        If sStartLine.Length < 20 Then Return ""
         sStartLine = sStartLine.Substring(0, sStartLine.Length - 1) & ")"
         sJSONNode = "{" & ExportHelper.mkJSONpair("_CLASS", "GPStrack") & "," & ExportHelper.mkJSONpair("_FOID", sNodeNme) & "," & ExportHelper.mkJSONpair("_GEOM", sStartLine) & "},"
         Return sJSONNode
@@ -1323,6 +1322,7 @@ skipfield:
         sKML = sKML & "  <visibility>1</visibility>" & Environment.NewLine
 
         sJSON = LoadLOGasJSON(sLOG)
+        If sJSON = "" Then Return ""
         sResult = ConvertSingleLineJSONtoKMLplacemark(myCoordSys, sJSON)
         sKML = sKML & sResult
 
