@@ -104,6 +104,8 @@ Public Class JFLconverterTests
         Assert.Equal({"_FOID", "_EDITTED", "Size", "Material", "Notes"}, fields.Select(Function(f) f.sFieldName).ToArray)
         Assert.Equal({"N", "10", "2"}, {fields(2).sFieldType, fields(2).iFieldLength.ToString, fields(2).iFieldDecs.ToString})
         Assert.Equal(40, fields(4).iFieldLength)
+        ' the decimals of Size do not carry on to the fields after it
+        Assert.Equal({0, 0}, {fields(3).iFieldDecs, fields(4).iFieldDecs})
     End Sub
 
     <Fact>
@@ -117,6 +119,13 @@ Public Class JFLconverterTests
         Assert.Contains("<td>Kelburn</td>", sHTML)
         Assert.Contains("<tr><td>PB</td><td>{_GEOM_2}</td><td>11</td>", sHTML)
         Assert.DoesNotContain("{_FOID_3}", sHTML)
+        Assert.DoesNotContain("{Height_9}", sHTML)
+        ' a single pole: the slots 2 to 9 are cleared as well
+        File.WriteAllLines(W("one.jfl"), {"{Name:""one""},", "{_CLASS:""Station"",_FOID:""S8"",Name:""Karori""},", "{_CLASS:""Pole"",_FOID:""PC"",Height:""10""},"})
+        Assert.True(New JFLtoASCII().ConvertJFLtoHTML(W("one.jfl"), sErr))
+        sHTML = File.ReadAllText(W("one.HTML"))
+        Assert.Contains("<tr><td>PC</td><td>{_GEOM_1}</td><td>10</td>", sHTML)
+        Assert.DoesNotContain("{_FOID_2}", sHTML)
         Assert.DoesNotContain("{Height_9}", sHTML)
     End Sub
 
@@ -181,6 +190,12 @@ Public Class JFLconverterTests
         File.WriteAllText(W("job.info"), "REFLECTKML=" & W("job.kmz"))
         Assert.True(New JFLtoASCII().ConvertJFLtoKML(sJFL, W("job2.kml"), sErr), sErr)
         Assert.Equal(2, XDocument.Load(W("job2.kml")).Descendants(ns + "Placemark").Where(Function(p) p.Element(ns + "name").Value = "Manhole MH1").Count)
+
+        ' a log with no position lines adds no track
+        File.Delete(W("job.info"))
+        File.WriteAllLines(W("job.log"), {"$GPGSA,A,3,04,05,,,,,,,,,,,2.5,1.3,2.1*39"})
+        Assert.True(New JFLtoASCII().ConvertJFLtoKML(sJFL, W("job3.kml"), sErr), sErr)
+        Assert.Equal({"Manhole MH1", "Pipe P1", "Lot L1", "Pole PL1"}, XDocument.Load(W("job3.kml")).Descendants(ns + "Placemark").Select(Function(p) p.Element(ns + "name").Value).ToArray)
     End Sub
 
     <Fact>
@@ -248,5 +263,10 @@ Public Class JFLconverterTests
         File.WriteAllLines(W("s.xml"), {"<Survey>", " <Manhole>", "  <FOID>MH9</FOID>", "  <Easting>1748735</Easting>", "  <Northing>5427916</Northing>", "  <Depth>1.2</Depth>", " </Manhole>", "</Survey>"})
         Assert.True(conv.ConvertXMLtoJFL(W("s.xml"), W("x.jfl"), sErr))
         Assert.Equal("{_CLASS:""Manhole"",_FOID:""MH9"",_GEOM:""POINT(1748735.000 5427916.000)"",_STYLE:""Yellow,1"",Depth:""1.2""},", File.ReadAllLines(W("x.jfl"))(1))
+        ' a class with no form file keeps the default style also on its second record after a styled class
+        File.WriteAllText(GetFormFilePath("Valve"), "{FeatureStyling:""Red,2""}," & vbLf)
+        File.WriteAllLines(W("s2.xml"), {"<Survey>", " <Valve>", "  <FOID>V1</FOID>", " </Valve>", " <Hydrant>", "  <FOID>H1</FOID>", " </Hydrant>", " <Hydrant>", "  <FOID>H2</FOID>", " </Hydrant>", "</Survey>"})
+        Assert.True(conv.ConvertXMLtoJFL(W("s2.xml"), W("x2.jfl"), sErr))
+        Assert.Equal({"Red,2", "Yellow,1", "Yellow,1"}, File.ReadAllLines(W("x2.jfl")).Skip(1).Select(Function(s) ExtractJSONfield("_STYLE", s)).ToArray)
     End Sub
 End Class
