@@ -100,8 +100,8 @@ skipfield:
     Public Function ConvertCSVtoJFL(sCSV As String, sJFL As String, sUser As String) As Boolean
         Dim bReturn As Boolean
         Dim iNextFOID As Long
-        Dim srIn As IO.StreamReader
-        Dim swOut As IO.StreamWriter
+        Dim srIn As IO.StreamReader = Nothing
+        Dim swOut As IO.StreamWriter = Nothing
         Dim sLIne As String
         Dim sOutJson As String
         Dim iMode As Integer = 0
@@ -151,6 +151,8 @@ skipfield:
             ' Only a failure to open the input reports progress. Later failures return False
             ' without a message.
             If iMode = 1 Then AddProgress(sCSV & " is Locked, unable to convert at this time")
+            If Not srIn Is Nothing Then srIn.Close()
+            If Not swOut Is Nothing Then swOut.Close()
         End Try
         Return bReturn
     End Function
@@ -356,6 +358,8 @@ skipfield:
             ' Failures inside the class loop (iMode 3) leave sErrorMsg unchanged.
             If iMode = 1 Then sErrorMsg = "Input " & sJFL & " is Locked, unable to convert at this time"
             If iMode = 2 Then sErrorMsg = "Output " & sCSV & " is Locked, unable to convert at this time"
+            If Not srIn Is Nothing Then srIn.Close()
+            If Not swOut Is Nothing Then swOut.Close()
             bReturn = False
         End Try
         Return bReturn
@@ -858,8 +862,8 @@ skipfield:
         Dim ClassDemo As List(Of ExportHelper.FieldDefEntry)
         Dim bHeaderRead As Boolean
         Dim sLine As String
-        Dim srMID As StreamWriter
-        Dim srMIF As StreamWriter
+        Dim srMID As StreamWriter = Nothing
+        Dim srMIF As StreamWriter = Nothing
         Dim sClass As String
         Dim sOutMID As String
         Dim sOutMIF As String
@@ -905,6 +909,9 @@ skipfield:
             Return True
         Catch
             ' Any failure returns False with no message.
+            If Not srJFL Is Nothing Then srJFL.Close()
+            If Not srMIF Is Nothing Then srMIF.Close()
+            If Not srMID Is Nothing Then srMID.Close()
             Return False 'script fail
         End Try
     End Function
@@ -1204,6 +1211,7 @@ skipfield:
         Try
             zipper = New Ionic.Zip.ZipFile(sKMZ)
             zipper.ExtractAll(sTmp, Ionic.Zip.ExtractExistingFileAction.OverwriteSilently)
+            zipper.Dispose()
         Catch
             Return ""
         End Try
@@ -1380,6 +1388,7 @@ skipfield:
         myClasses = _myExportHelper.ExtractClassList(sJFL)
 
         Try
+            iMode = 1
             srIn = New StreamReader(sJFL)
             iMode = 3
             For Each CurrentClass In myClasses
@@ -1552,8 +1561,11 @@ skipfield:
         End If
 
         Try
+            iMode = 1
             srIn = New StreamReader(sJFL)
+            iMode = 2
             srOut = New StreamWriter(sCSV)
+            iMode = 3
             srOut.WriteLine(sHeader)
             Do
                 sLine = srIn.ReadLine
