@@ -43,21 +43,23 @@ Public Class frmExternalQueryRunner
         Return nReturn
     End Function
     Private Function ZipFile(ByVal sJFL As String, ByVal sZIP As String) As Boolean
+        Dim ZippyFile As Ionic.Zip.ZipFile = Nothing
         Try
-            Dim ZippyFile As Ionic.Zip.ZipFile
             ZippyFile = New Ionic.Zip.ZipFile(sZIP)
             ' The file is stored at the archive root, so unzipping puts it directly beside the
             ' zip.
             ZippyFile.AddFile(sJFL, "\")
             ZippyFile.Save()
+            ZippyFile.Dispose()
             Return True
         Catch
+            If Not ZippyFile Is Nothing Then ZippyFile.Dispose()
             Return False
         End Try
     End Function
     Private Function UnZipFile(ByVal sZIP As String) As Boolean
+        Dim ZippyFile As Ionic.Zip.ZipFile = Nothing
         Try
-            Dim ZippyFile As Ionic.Zip.ZipFile
             ZippyFile = New Ionic.Zip.ZipFile(sZIP)
             ' The trailing separator stops a sibling folder such as "LiveView2" from passing the
             ' prefix test below against "LiveView".
@@ -70,11 +72,16 @@ Public Class frmExternalQueryRunner
                 Dim sTarget As String = Path.GetFullPath(Path.Combine(sBase, sEntryName))
                 ' Every entry is checked before anything is extracted, so one entry that resolves
                 ' outside the zip's folder returns False with no files written.
-                If Not sTarget.StartsWith(sBase, StringComparison.OrdinalIgnoreCase) Then Return False
+                If Not sTarget.StartsWith(sBase, StringComparison.OrdinalIgnoreCase) Then
+                    ZippyFile.Dispose()
+                    Return False
+                End If
             Next
             ZippyFile.ExtractAll(Path.GetDirectoryName(sZIP), ExtractExistingFileAction.OverwriteSilently)
+            ZippyFile.Dispose()
             Return True
         Catch
+            If Not ZippyFile Is Nothing Then ZippyFile.Dispose()
             Return False
         End Try
     End Function
@@ -179,6 +186,7 @@ Public Class frmExternalQueryRunner
             End If
 
             SetStatusCaption("Procedure Complete")
+            Return True
 
         Else
 
