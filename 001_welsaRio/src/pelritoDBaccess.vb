@@ -57,7 +57,7 @@ Public Class pelritoDBaccess
             Return Nothing
         End Function
 
-        Public Function initReader(sSQL As String) As Boolean
+        Public Function initReader(sSQL As String, Optional sParam As String = "") As Boolean
             Try
                 If _bLITE Then
                     If sSQL.Contains("TOP 1") Then
@@ -65,9 +65,11 @@ Public Class pelritoDBaccess
                     End If
 
                     _cmdLITE = New SQLite.SQLiteCommand(sSQL, _cnLITE)
+                    If sParam <> "" Then _cmdLITE.Parameters.AddWithValue(Nothing, sParam)
                     _readerLITE = _cmdLITE.ExecuteReader
                 Else
                     _cmd = New OleDb.OleDbCommand(sSQL, _cn)
+                    If sParam <> "" Then _cmd.Parameters.AddWithValue("?", sParam)
                     _reader = _cmd.ExecuteReader
                 End If
             Catch ex As Exception
@@ -251,7 +253,7 @@ Public Class pelritoDBaccess
             If _bLITE Then
                 Dim cmdInsert As New SQLite.SQLiteCommand("UPDATE tblFeatures SET attribs=? WHERE foid='" & Replace(sFOID, "'", "''") & "'", _cnLITE)
 
-                Dim bytAllAttribs() As Byte = System.Text.Encoding.ASCII.GetBytes(sJSON)
+                Dim bytAllAttribs() As Byte = System.Text.Encoding.UTF8.GetBytes(sJSON)
 
 
                 Dim p0 As New SQLite.SQLiteParameter("@attribs", DbType.Binary, bytAllAttribs.Length, ParameterDirection.Input, False, 0, 0, Nothing, System.Data.DataRowVersion.Current, bytAllAttribs)
@@ -263,7 +265,7 @@ Public Class pelritoDBaccess
 
             Dim cmdInsert1 As New OleDb.OleDbCommand("UPDATE tblFeatures SET attribs=? WHERE foid='" & Replace(sFOID, "'", "''") & "'", _cn)
 
-            Dim bytAllAttribs1() As Byte = System.Text.Encoding.ASCII.GetBytes(sJSON)
+            Dim bytAllAttribs1() As Byte = System.Text.Encoding.UTF8.GetBytes(sJSON)
 
 
             Dim p As New OleDb.OleDbParameter("@attribs", OleDb.OleDbType.LongVarBinary, bytAllAttribs1.Length, ParameterDirection.Input, False, 0, 0, Nothing, System.Data.DataRowVersion.Current, bytAllAttribs1)
@@ -292,6 +294,7 @@ Public Class pelritoDBaccess
                 Dim cmd1 As New OleDb.OleDbCommand(sSQL, _cn)
                 Return cmd1.ExecuteScalar
             Catch ex As Exception
+                sLastErr = ex.Message
                 Return -1
             End Try
 
@@ -418,6 +421,7 @@ Public Class pelritoDBaccess
             _iDBSourceType = 8
         End If
 
+        If _pelritoCN IsNot Nothing Then _pelritoCN.Close()
         Try
             _pelritoCN = New pelritoConnection(sConnect)
         Catch ex As Exception
@@ -457,6 +461,7 @@ Public Class pelritoDBaccess
         If dtUpper.Year > dt.Year Then sSQL &= "editted<" & SQLAccessDate(dtUpper) & " AND "
 
         If sUser <> "" Then sSQL &= "username='" & Replace(sUser, "'", "''") & "' AND "
+        If sJOB <> "" Then sSQL &= "job=? AND "
         If bOnlyNotExported Then sSQL &= "exported<>1 AND "
 
         If sSQL <> "" Then
@@ -468,7 +473,8 @@ Public Class pelritoDBaccess
             Return -1
         End If
 
-        If _pelritoCN.initReader(sQ) = False Then
+        If _pelritoCN.initReader(sQ, sJOB) = False Then
+            _pelritoCN.Close()
             Return -1
         End If
 
@@ -486,7 +492,7 @@ Public Class pelritoDBaccess
                     _pelritoCN.GetAllBytes(bValue)
 
                     'got the json blob, add it to the jfl file. 
-                    Dim sJSON As String = System.Text.Encoding.ASCII.GetString(bValue)
+                    Dim sJSON As String = System.Text.Encoding.UTF8.GetString(bValue)
 
                     If bCTXKeepJobNames Then
                         Dim sJOBNAME As String = _pelritoCN.GetString(2)
@@ -622,12 +628,13 @@ Public Class pelritoDBaccess
                 " WHERE jobname=" & sqlTextDelim(sJOB)
 
 
-        If Connect() = False Then Return True
+        If Connect() = False Then Return False
 
         iAffected = _pelritoCN.ExecuteNonQuery(sSQL)
         _pelritoCN.Close()
 
         AddWebMaticsSentComment(sJOB, sUser, iNewCount)
+        Return iAffected > 0
 
     End Function
 
@@ -678,7 +685,7 @@ Public Class pelritoDBaccess
 
 
     Public Function UpdateJobStatus(sFile As String, sUser As String, sStatus As String) As Boolean
-        If Connect() = False Then Return True
+        If Connect() = False Then Return False
 
         Dim bErr As Boolean = False
         Dim iAffected As Int32 = 0
@@ -840,6 +847,9 @@ Public Class pelritoDBaccess
                 u.sName = _pelritoCN.GetString(0)
                 u.sEmail = _pelritoCN.GetString(1)
                 u.sUserFolder = _pelritoCN.GetString(2)
+                If _pelritoCN.GetByte(3) = 0 Then
+                    u.bActive = False
+                End If
                 lst.Add(u)
             End While
         End If
@@ -874,7 +884,7 @@ Public Class pelritoDBaccess
     End Function
 
     Public Function UpdateUserDetails(sExistingUser As String, sNewUserName As String, sEmail As String, sFolder As String, bActive As Boolean) As Boolean
-        If Connect() = False Then Return True
+        If Connect() = False Then Return False
 
         Dim iAffected As Int32 = 0
         Try
@@ -895,7 +905,7 @@ Public Class pelritoDBaccess
                 _pelritoCN.ExecuteNonQuery("INSERT into tblUsers (UserName,UserEmail,UserFolder,UserActive) values ('" & Replace(sNewUserName, "'", "''") & _
                                        "','" & Replace(sEmail, "'", "''") & _
                                        "','" & Replace(sFolder, "'", "''") & _
-                                       "',1)")
+                                       "'," & IIf(bActive, "1", "0") & ")")
             Catch ex As Exception
                 _pelritoCN.Close()
                 Return False
@@ -1023,6 +1033,9 @@ Public Class pelritoDBaccess
             If iRcnt = 0 Then
                 sSQL = CreateInsertSQL(sTable, sFoidField, sFOID, sSourceINSERT)
                 _pelritoCN.ExecuteNonQuery(sSQL)
+            ElseIf iRcnt < 0 Then
+                bOK = False
+                AddLogEntry("Error CreatingRow:" & _pelritoCN.sLastErr & "(" & sSQL & ")")
             End If
         Catch ex As Exception
             bOK = False
@@ -1141,6 +1154,9 @@ Public Class pelritoDBaccess
 
         If _pelritoCN.initReader(sSQL) = False Then
             AddLogEntry("Generic Query INIT Err:" & sSQL & " (" & _pelritoCN.sLastErr & ")")
+            If _bConnectionKeptOpen = False Then
+                _pelritoCN.Close()
+            End If
             Return ""
         End If
 
@@ -1436,6 +1452,7 @@ Public Class pelritoDBaccess
 
         '.. make sure the system tables are in place 
         If GetColCount("tblUsers") <= 0 Then
+            _pelritoCN.Close()
             Return False
         End If
 

@@ -57,8 +57,9 @@ Public Class KDBStoreTests
         Assert.Equal(2, myDB.RebuildJFLfromDB(sOut, "Pole", dtNone, dtNone, "", "", False))
         Assert.Contains(sNewP1, ReadAllLines(sOut))
 
-        ' by user and date
+        ' by user, job and date
         Assert.Equal(1, myDB.RebuildJFLfromDB(sOut, "", dtNone, dtNone, "bob", "", False))
+        Assert.Equal(1, myDB.RebuildJFLfromDB(sOut, "", dtNone, dtNone, "", "Job8", False))
         Assert.Equal(3, myDB.RebuildJFLfromDB(sOut, "", New Date(2024, 4, 30), New Date(2024, 5, 2), "", "", False))
         Assert.Equal(0, myDB.RebuildJFLfromDB(sOut, "", New Date(2024, 5, 2), dtNone, "", "", False))
 
@@ -74,13 +75,20 @@ Public Class KDBStoreTests
         ' an edit date dd/MM/yyyy past the 12th is stored as that day
         Assert.Equal(1, myDB.InsertJFLintoDB(WriteJob("Job9", Rec("Tree", "T9", "POINT(9 9)", "15/12/2026 09:30:00", "")), "bob"))
         Assert.Equal(1, myDB.RebuildJFLfromDB(sOut, "", New Date(2026, 12, 15), New Date(2026, 12, 16), "", "", False))
+
+        ' accented attributes come back as they were stored
+        Dim sKowhai As String = Rec("Tree", "T10", "POINT(1 1)", "2024-06-01 09:00:00", "Species:""Kōwhai"",Note:""café""")
+        Assert.Equal(1, myDB.InsertJFLintoDB(WriteJob("Job10", sKowhai), "bob"))
+        Assert.Equal(1, myDB.RebuildJFLfromDB(sOut, "", dtNone, dtNone, "", "Job10", False))
+        Assert.Contains(sKowhai, ReadAllLines(sOut))
     End Sub
 
     <Fact>
     Public Sub Jobs_AreTrackedFromAssignedToReceived()
         Dim myDB As New pelritoDBaccess("")
         Assert.True(myDB.UpdateJobStatus(_sJob7, "ann", "Assigned"))
-        myDB.UpdateJobCount(_sJob7, "AssignedCount", "5", "ann")
+        Assert.True(myDB.UpdateJobCount(_sJob7, "AssignedCount", "5", "ann"))
+        Assert.False(New pelritoDBaccess(GetTempFolder() & "/NoFolder/K-DB.sqlite").UpdateJobCount(_sJob7, "AssignedCount", "6", "ann"))
         Assert.Equal({"ann - Job7 (Assigned)"}, myDB.GetJobList(5).ToArray)
         Assert.Empty(myDB.GetJobList(1))
 
