@@ -120,6 +120,7 @@ Public Class DesktopExternalDataSource
         ' if we dont have a row up unless insertable source
         If Not myDB.CreateNewRow(myExternalDB.sSourceTable, myExternalDB.sSourceFOID, sFOID, myExternalDB.sSourceINSERT) Then
             AddLogEntry("Errors Proceesing FOID:" & sFOID & ":Unable To Create Row")
+            myDB.KeepConnect(False)
             Return False
         End If
         If myExternalDB.sSourceGeometry <> "" Then
@@ -531,11 +532,17 @@ Public Class DesktopExternalDataSource
     End Function
     Private Function CommitJFLSingleFeatureTypeToEsri(ByVal myExternalDB As welsaRioSourceDefinition, ByVal sJFL As String) As Boolean
         Dim myClsEsri As New pelrito.clsJFLtoMXD
-        myClsEsri.ConvertJFLtoMXD(sJFL, myExternalDB.sSourceFile, myExternalDB.sClass, myExternalDB.sSourceTable)
+        Return myClsEsri.ConvertJFLtoMXD(sJFL, myExternalDB.sSourceFile, myExternalDB.sClass, myExternalDB.sSourceTable) >= 0
     End Function
     Private Function CommitJFLSingleFeatureTypeToPostGIS(ByVal myExternalDB As welsaRioSourceDefinition, ByVal sJFL As String) As Boolean
         Dim myClsPostGIS As New pelrito.clsJFLtoPostGIS
-        myClsPostGIS.clsJFLtoPOSTGIS(sJFL, myExternalDB.sSourceFile, myExternalDB.sClass, myExternalDB.sSourceTable, myExternalDB.sSourceFOID, myExternalDB.sSourceGeometry, myExternalDB.bIs3d, myExternalDB.sLatestInspectionDetails)
+        Dim iToCommit As Integer
+        ' the records of the class to commit (only edited ones unless COMMITONLYEDITS=0): the commit must take them all
+        iToCommit = 0
+        For Each sLine As String In ReadAllLines(sJFL)
+            If ExtractJSONfield("_CLASS", sLine).ToUpper = myExternalDB.sClass.ToUpper And (Not _bCommitOnlyEdits Or ExtractJSONfield("_EDITTED", sLine) <> "" Or ExtractJSONfield("CaptureDate", sLine) <> "") Then iToCommit = iToCommit + 1
+        Next
+        Return myClsPostGIS.clsJFLtoPOSTGIS(sJFL, myExternalDB.sSourceFile, myExternalDB.sClass, myExternalDB.sSourceTable, myExternalDB.sSourceFOID, myExternalDB.sSourceGeometry, myExternalDB.bIs3d, myExternalDB.sLatestInspectionDetails) = iToCommit
     End Function
     Public Function CommitAll() As Integer
         Dim iTotal As Integer
@@ -546,6 +553,7 @@ Public Class DesktopExternalDataSource
         dtContractEnd = DateSerial(1970, 1, 1)
         Dim myDB As pelritoDBaccess
         Dim sJFL As String
+        Dim bCommitted As Boolean
         Dim lstSites As List(Of welsaRioSourceDefinition)
         lstSites = CompileListofCommitableFeatures()
         If lstSites.Count <= 0 Then
@@ -568,18 +576,21 @@ Public Class DesktopExternalDataSource
                 Select Case mySite.sSourceType
                     Case "ESRI"
 
-                        CommitJFLSingleFeatureTypeToEsri(mySite, sJFL)
+                        bCommitted = CommitJFLSingleFeatureTypeToEsri(mySite, sJFL)
 
                     Case "POSTGIS"
                         ' OK - find my connection
-                        CommitJFLSingleFeatureTypeToPostGIS(mySite, sJFL)
+                        bCommitted = CommitJFLSingleFeatureTypeToPostGIS(mySite, sJFL)
                     Case Else
-                        CommitJFLSingleFeatureType(mySite, sJFL)
+                        bCommitted = CommitJFLSingleFeatureType(mySite, sJFL)
                 End Select
                 If mySite.bAutoPublish Then
                     RaiseEvent eAutoPublishMe(mySite.sClass)
                 End If
-                myDB.MarkAllExportedFeaturesAsExported(sJFL)
+                ' failed edits stay not exported, to go again on the next commit
+                If bCommitted Then
+                    myDB.MarkAllExportedFeaturesAsExported(sJFL)
+                End If
 
             End If
 
@@ -754,7 +765,7 @@ Public Class DesktopExternalDataSource
         Dim sSuf As String
         Dim iSuf As Integer
         Dim sFixedRef As String
-        If sWrongRef.Length < 4 Then Return ""
+        If sWrongRef.Length < 6 Then Return ""
         sPref = getCSVField(0, sWrongRef, "0")
         sSuf = sWrongRef.Substring(sWrongRef.Length - 6)
         If (sPref = "") Or (sSuf = "") Then

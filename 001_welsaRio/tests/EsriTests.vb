@@ -13,5 +13,6 @@ Public Class EsriTests
         Call New DesktopExternalDataSource().CommitAll()
         Assert.Equal({"FOID" & vbTab & "SHAPE" & vbTab & "Legend", "S1" & vbTab & "POINT(5 7)" & vbTab & "NO ENTRY", "S2" & vbTab & "POINT(8 9)" & vbTab & "YIELD"},
                      IO.File.ReadAllLines(sMap & "/Signs.txt"))
+        Assert.Equal(0, New DesktopExternalDataSource().CommitAll())
     End Sub
 End Class

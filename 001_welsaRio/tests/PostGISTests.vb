@@ -70,5 +70,14 @@ Public Class PostGISTests
         Assert.Equal("Iron 7 POINT(1100 2100) 2021-11-25", PG("SELECT kind||' '||height||' '||ST_AsText(geom)||' '||installed FROM c2_poles WHERE foid='P2'"))
         Assert.Equal("Wood  2193 POINT(1 2)", PG("SELECT kind||' '||coalesce(height::text,'')||' '||ST_SRID(geom)||' '||ST_AsText(geom) FROM c2_poles WHERE foid='P3'"))
         Assert.Equal("P1", PG("SELECT lastpole FROM c2_visits WHERE visit='V9'"))
+        Assert.Equal(0, New DesktopExternalDataSource().CommitAll())
+
+        ' a source whose commit fails (no such table) or a row that fails (not a number) keeps its edits for the next commit
+        MakeSources("{_CLASS:""C2Nowhere"",_FOID:""N1"",_GEOM:""POINT(1 2)"",_EDITTED:""2024-05-01 10:00:00""},",
+                    "{_CLASS:""C2Poles"",_FOID:""P1"",_GEOM:""POINT(1 2)"",_EDITTED:""2024-05-01 10:00:00"",height:""tall""},",
+                    "{_CLASS:""C2Poles"",_FOID:""P2"",_GEOM:""POINT(1 2)"",_EDITTED:""2024-05-01 10:00:00"",height:""8""},")
+        Dim myDS As New DesktopExternalDataSource
+        Assert.Equal(3, myDS.CommitAll())
+        Assert.Equal(3, myDS.CommitAll())
     End Sub
 End Class

@@ -139,6 +139,14 @@ Public Class SQLiteSourceTests
         Assert.False(myDS.AnyErrors)
         ' all are exported now
         Assert.Equal(0, myDS.CommitAll())
+
+        ' an edit that fails (no such column) is not marked exported: it goes again on the next commit
+        Assert.Equal(1, New pelritoDBaccess("").InsertJFLintoDB(WriteJob("Job2", Rec("Pole", "P3", "POINT(1 2)", "2024-05-02 10:00:00", "Colour:""red""")), "ann"))
+        Assert.Equal(1, myDS.CommitAll())
+        Assert.True(myDS.AnyErrors)
+        Assert.Equal(1, myDS.CommitAll())
+        ' a row whose count fails (no such FOID field) is not made
+        Assert.False(New pelritoDBaccess(_sAssets).CreateNewRow("tblPoles", "nofield", "P4", ""))
     End Sub
 
     <Fact>
