@@ -154,11 +154,13 @@ Namespace Global.pelrito
         ''' Commits the JFL's records of the class into the table: each record's row (found by FOID,
         ''' added when missing) gets the attributes the table has and the geometry (2D unless
         ''' is3d); sLatestInspection "table,field,foidfield" sets foidfield to the FOID in the rows of
-        ''' table whose field holds the record's value of field. Returns the rows committed.
+        ''' table whose field holds the record's value of field. Returns the rows committed, or -1 when
+        ''' the table can't be read or any record fails.
         ''' </summary>
         Public Function clsJFLtoPOSTGIS(ByVal sJFL As String, ByVal sConnectionFile As String, ByVal sClass As String, ByVal sTable As String, _
                                         ByVal sFoidField As String, ByVal sGeometryField As String, ByVal bIs3d As Boolean, ByVal sLatestInspection As String) As Integer
             Dim iCommits As Integer = 0
+            Dim bFailed As Boolean = False
             Dim sColumns As New List(Of String)
             Dim sGeomColumn As String = GeometryColumn(sGeometryField)
             Dim sSRID As String = "0"
@@ -237,9 +239,11 @@ Namespace Global.pelrito
                     iCommits = iCommits + 1
                 Catch ex As Exception
                     AddLogEntry("Errors Proceesing FOID:" & sFOID & ":" & ex.Message)
+                    bFailed = True
                 End Try
             Next
             cn.Close()
+            If bFailed Then Return -1
             Return iCommits
         End Function
     End Class

@@ -268,7 +268,8 @@ Public Class DesktopExternalDataSource
     Private Function GenericCommitSingleRow(ByVal myExternalDB As welsaRioSourceDefinition, ByVal sJSONLine As String) As Boolean
         GenericCommitSingleRow = False
         If myExternalDB.sSourceType = "internal" Then
-            ' do nothing
+            ' do nothing: the features stay in the store
+            GenericCommitSingleRow = True
         Else
             If myExternalDB.sSourceType = "ACCESS" Or myExternalDB.sSourceType = "SQL" Or myExternalDB.sSourceType = "ORACLE" Or myExternalDB.sSourceType = "SQLITE" Then
                 GenericCommitSingleRow = CommitSingleOLEDBRow(myExternalDB, sJSONLine)
@@ -536,13 +537,7 @@ Public Class DesktopExternalDataSource
     End Function
     Private Function CommitJFLSingleFeatureTypeToPostGIS(ByVal myExternalDB As welsaRioSourceDefinition, ByVal sJFL As String) As Boolean
         Dim myClsPostGIS As New pelrito.clsJFLtoPostGIS
-        Dim iToCommit As Integer
-        ' the records of the class to commit (only edited ones unless COMMITONLYEDITS=0): the commit must take them all
-        iToCommit = 0
-        For Each sLine As String In ReadAllLines(sJFL)
-            If ExtractJSONfield("_CLASS", sLine).ToUpper = myExternalDB.sClass.ToUpper And (Not _bCommitOnlyEdits Or ExtractJSONfield("_EDITTED", sLine) <> "" Or ExtractJSONfield("CaptureDate", sLine) <> "") Then iToCommit = iToCommit + 1
-        Next
-        Return myClsPostGIS.clsJFLtoPOSTGIS(sJFL, myExternalDB.sSourceFile, myExternalDB.sClass, myExternalDB.sSourceTable, myExternalDB.sSourceFOID, myExternalDB.sSourceGeometry, myExternalDB.bIs3d, myExternalDB.sLatestInspectionDetails) = iToCommit
+        Return myClsPostGIS.clsJFLtoPOSTGIS(sJFL, myExternalDB.sSourceFile, myExternalDB.sClass, myExternalDB.sSourceTable, myExternalDB.sSourceFOID, myExternalDB.sSourceGeometry, myExternalDB.bIs3d, myExternalDB.sLatestInspectionDetails) >= 0
     End Function
     Public Function CommitAll() As Integer
         Dim iTotal As Integer
