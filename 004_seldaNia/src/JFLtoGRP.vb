@@ -429,12 +429,26 @@ Public Class JFLtoGRP
         _sw.Seek(fPos, IO.SeekOrigin.Begin)
     End Sub
 
+    ''' <summary>
+    ''' The nodes mmWritePolyline writes for pts: a step longer than 320 on either axis is cut
+    ''' into 320-unit chunks along its longer axis, one more node for each chunk after the first.
+    ''' </summary>
+    Private Function CountWrittenNodes(ByVal pts As List(Of pelritoMaths.dPT3d)) As Integer
+        Dim iRet As Integer = pts.Count
+        Dim dStep As Double
+        For i As Integer = 1 To pts.Count - 1
+            dStep = Math.Max(Math.Abs(pts(i).X - pts(i - 1).X), Math.Abs(pts(i).Y - pts(i - 1).Y))
+            If dStep > 320 Then iRet = iRet + Math.Ceiling(dStep / 320) - 1
+        Next
+        Return iRet
+    End Function
     Private Sub GeneraliseNodeList(ByVal pts As List(Of pelritoMaths.dPT3d))
         Dim i As Integer = 0
         Dim iGeneral As Integer = 5
         ' Drops every fifth point, walking back from the second-to-last, and never removes the
-        ' first or last point. 40000 points lose 8000 in one pass, leaving exactly 32000.
-        While pts.Count > 32000
+        ' first or last point, until the written nodes (split nodes included) fit in 32000.
+        ' 40000 points with short steps lose 8000 in one pass, leaving exactly 32000.
+        While CountWrittenNodes(pts) > 32000 And pts.Count > 2
             i = pts.Count - 2
             Do Until i <= 0
                 pts.RemoveAt(i)
@@ -484,7 +498,7 @@ Public Class JFLtoGRP
         mmEntityHeader1.mmEntityType = 2
         mmEntityHeader1.write(_sw)
         '**************LINE***************
-        If pts.Count > 32000 Then GeneraliseNodeList(pts)
+        If CountWrittenNodes(pts) > 32000 Then GeneraliseNodeList(pts)
         With mmLineType1
             .NumNodes = pts.Count
             iPos = _sw.BaseStream.Length
@@ -686,6 +700,7 @@ Public Class JFLtoGRP
         _sAttribFields = ""
         _sAnnoFields = ""
         _bSplitIntoFolders = False
+        _sStyleValuse.Clear()
         ' The old COL file is removed first, so a style file without GRID lines leaves no stale
         ' colours.
         pelritoUtils.DeleteFile(sCOLfile)
@@ -924,7 +939,8 @@ Public Class JFLtoGRP
                     Dim sTEXTHGT As Double = pelritoUtils.ToDouble(pelritoUtils.ExtractJSONfield("TEXTHGT", sLine))
                     Dim sTEXTROT As Double = pelritoUtils.ToDouble(pelritoUtils.ExtractJSONfield("TEXTROT", sLine))
                     If sTEXTSTR <> "" Then
-                        mmWriteText(pptI, sTEXTSTR, sTEXTHGT, 0)
+                        ' TEXTROT is in degrees (the DXF's code 50); mmWriteText takes radians.
+                        mmWriteText(pptI, sTEXTSTR, sTEXTHGT, sTEXTROT * Math.PI / 180.0)
                     End If
                 ElseIf sWKT.StartsWith("POINT") Then
                     ' A plain point is written as a one-node polyline, so it takes a style, an ID
@@ -947,6 +963,7 @@ Public Class JFLtoGRP
         If Not _sw Is Nothing Then _sw.Close() : _sw = Nothing
         If Not _br Is Nothing Then _br.Close() : _br = Nothing
         If Not _fin Is Nothing Then _fin.Close() : _fin = Nothing
+        _scurrFileNum = "" : _scurrFileType = ""
         If Not _srLAY Is Nothing Then _srLAY.Close() : _srLAY = Nothing
 
         fStreamI.Close()

@@ -52,6 +52,20 @@ Public Class BkgndConvertTests
         Return lNames
     End Function
 
+    ''' <summary>The bytes of the first BAG entry whose name ends with sSuffix.</summary>
+    Private Function ReadBAGEntry(ByVal sBAG As String, ByVal sSuffix As String) As Byte()
+        Using br As New IO.BinaryReader(IO.File.OpenRead(sBAG))
+            Dim myEntry As New JFLtoGRP.pmpBAG(br)
+            Dim iDirLen As Integer = myEntry.fStart
+            Do Until myEntry.filename.EndsWith(sSuffix) Or br.BaseStream.Position >= iDirLen
+                myEntry = New JFLtoGRP.pmpBAG(br)
+            Loop
+            Assert.EndsWith(sSuffix, myEntry.filename)
+            br.BaseStream.Position = myEntry.fStart
+            Return br.ReadBytes(myEntry.fLen)
+        End Using
+    End Function
+
     ''' <summary>Rows and BAG entries name the same tiles, and all rows lie inside the given box.</summary>
     Private Function CheckMap(ByVal sMap As String, ByVal dMinE As Double, ByVal dMinN As Double, ByVal dMaxE As Double, ByVal dMaxN As Double) As List(Of JFLtoGRP.pmpGroup)
         Dim lRows As List(Of JFLtoGRP.pmpGroup) = ReadGRP(IO.Path.Combine(_sLib, sMap, sMap & ".GRP"))
@@ -142,6 +156,54 @@ Public Class BkgndConvertTests
         Assert.Equal({"***,64,NAME,KIND", "Main,A,", "P1,,"}, sLAY.Select(Function(l) l.Trim))
         'rows of 64 bytes with their CR LF
         Assert.Equal(3 * 64, New IO.FileInfo(IO.Path.Combine(_sLib, "split", "split.LAY")).Length)
+    End Sub
+
+    ''' <summary>
+    ''' A second conversion on the same object opens its tiles again and takes only the new style
+    ''' file's styles (the entity's style index, byte 54 of the tile, is its line in the new COL).
+    ''' </summary>
+    <Fact>
+    Public Sub SecondConversionOnSameObjectStartsAfresh()
+        Dim sJFL As String = WriteSource("again.jfl", "{Name:""again""},|" &
+            "{_CLASS:""ROAD"",_FOID:""1"",_GEOM:""LINESTRING(1748000 5427000 0,1748100 5427050 0)""},|")
+        Dim sStyle1 As String = WriteSource("again1.sty", "{STYLEFIELD:""_CLASS""}|{GRID:""PC,Black,Line,Standard,Dot""}|{GRID:""ROAD,Red,Line,Standard,Dot""}|")
+        Dim sStyle2 As String = WriteSource("again2.sty", "{STYLEFIELD:""_CLASS""}|{GRID:""ROAD,Blue,Line,Standard,Dot""}|")
+        Dim sGRP As String = IO.Path.Combine(_sLib, "again", "again.GRP")
+        Dim myConverter As New JFLtoGRP
+        myConverter.ConvertJFLtoGRP(sJFL, sGRP, sStyle1)
+        Assert.Equal(2, CInt(ReadBAGEntry(IO.Path.ChangeExtension(sGRP, ".BAG"), "L.PMM")(54)))
+        myConverter.ConvertJFLtoGRP(sJFL, sGRP, sStyle2)
+        Assert.Equal("0,0,0,255,3,1", IO.File.ReadAllText(IO.Path.ChangeExtension(sGRP, ".COL")).Trim)
+        Assert.Equal(1, CInt(ReadBAGEntry(IO.Path.ChangeExtension(sGRP, ".BAG"), "L.PMM")(54)))
+    End Sub
+
+    ''' <summary>
+    ''' A text keeps its rotation (tenths of a degree at byte 73 of the tile), and a line capped at
+    ''' 32000 nodes with a thousand steps over 320 units is stored whole: its deltas end at its last point.
+    ''' </summary>
+    <Fact>
+    Public Sub RotatedTextAndLongLineAreStored()
+        Dim sbWKT As New Text.StringBuilder("LINESTRING(1748000 5427000 0")
+        Dim dX As Double = 1748000
+        For i As Integer = 1 To 39999
+            dX += IIf(i Mod 40 = 0, 400, 1)
+            sbWKT.Append("," & dX & " 5427000 0")
+        Next
+        Dim sJFL As String = WriteSource("rotlong.jfl", "{Name:""rotlong""},|" &
+            "{_CLASS:""TEXT"",_FOID:""1"",_GEOM:""POINT(1748050 5427050 0)"",TEXTSTR:""Gate"",TEXTHGT:""2.5"",TEXTROT:""45.0""},|" &
+            "{_CLASS:""ROAD"",_FOID:""2"",_GEOM:""" & sbWKT.ToString & ")""},|")
+        Dim sGRP As String = IO.Path.Combine(_sLib, "rotlong", "rotlong.GRP")
+        Call New JFLtoGRP().ConvertJFLtoGRP(sJFL, sGRP, "")
+        Dim bText() As Byte = ReadBAGEntry(IO.Path.ChangeExtension(sGRP, ".BAG"), "T.PMM")
+        Assert.Equal(450, CInt(BitConverter.ToInt16(bText, 73)))
+        Dim bLine() As Byte = ReadBAGEntry(IO.Path.ChangeExtension(sGRP, ".BAG"), "L.PMM")
+        Dim iNodes As Integer = BitConverter.ToInt16(bLine, 55)
+        Dim dEndX As Double = BitConverter.ToDouble(bLine, 57)
+        For i As Integer = 1 To iNodes - 1
+            dEndX += BitConverter.ToInt16(bLine, 73 + (i - 1) * 4) / 100.0
+        Next
+        Assert.InRange(iNodes, 2, 32000)
+        Assert.Equal(dX, dEndX, 0)
     End Sub
 
     <Fact>
