@@ -46,10 +46,12 @@ Public Class frmBing
 	''' fetched again on the next redraw.
 	''' </summary>
 	Private Sub RefreshMap(ByVal sCacheFile As String, ByVal pixTL As Point)
+		Dim bigImage As Bitmap = Nothing
+		Dim oGraphic As Graphics = Nothing
+		Dim myPen As Pen = Nothing
 		Try
-            Dim bigImage As Bitmap = LoadImageFromFileNoLocking(sCacheFile)
+            bigImage = LoadImageFromFileNoLocking(sCacheFile)
 
-			Dim oGraphic As Graphics
 			If _bdrawOnBitMap Then
 				oGraphic = Graphics.FromImage(_BMP)
 			Else
@@ -59,11 +61,15 @@ Public Class frmBing
 			oGraphic.DrawImage(bigImage, pixTL)
 
             ' The small square marks the canvas centre, which is the requested coordinate.
-            oGraphic.DrawRectangle(New Pen(Color.Black, 2), New Rectangle(picCanvas.Width / 2 - 2, picCanvas.Height / 2 - 2, 4, 4))
-			oGraphic.Dispose()
+            myPen = New Pen(Color.Black, 2)
+            oGraphic.DrawRectangle(myPen, New Rectangle(picCanvas.Width / 2 - 2, picCanvas.Height / 2 - 2, 4, 4))
 
 		Catch ex As Exception
 			DeleteFile(sCacheFile)
+		Finally
+			If Not myPen Is Nothing Then myPen.Dispose()
+			If Not oGraphic Is Nothing Then oGraphic.Dispose()
+			If Not bigImage Is Nothing Then bigImage.Dispose()
 		End Try
 	End Sub
 
@@ -188,6 +194,7 @@ Public Class frmBing
 		Dim sRoot As String = _sCacheRoot & "\" & iZoom
 
 		_bDrawing = True
+		_bAbort = False
 		'ready the cache folder
 		System.IO.Directory.CreateDirectory(sRoot)
 
@@ -301,6 +308,7 @@ Public Class frmBing
 						Catch
 
 						End Try
+						myWebClient.Dispose()
 						pauseForSecs(0.1)
 						If _bAbort Then Exit For
 					End If
@@ -312,19 +320,21 @@ Public Class frmBing
 					End If
 
 				Next
+				If _bAbort Then Exit For
 			Next
 			' _iForcedCells is non-zero only during Grab All.
 			If i = 1 And _iForcedCells > 0 Then
 				MsgBox("folders created:")
 			End If
+			If _bAbort Then Exit For
 		Next
 		myProgressBar.Visible = False
 		_bDrawing = False
 
-        ' Only after Save: the composed canvas goes to a fixed file, then drawing returns to the
-        ' screen.
+        ' Only after Save: the composed canvas goes to OSMimage.jpg in the Temp folder as a JPEG,
+        ' then drawing returns to the screen.
         If _bdrawOnBitMap Then
-            _BMP.Save("c:\temp\OSMimage.Jpg")
+            _BMP.Save((GetTempFolder() & "\OSMimage.jpg").Replace("\", "/"), ImageFormat.Jpeg)
             _bdrawOnBitMap = False
             _BMP.Dispose()
             _BMP = Nothing
@@ -370,7 +380,8 @@ Public Class frmBing
 
 
 		bmpNew.Save(sCacheFile.Replace("\", "/"))
-
+		bmpNew.Dispose()
+		bigImage.Dispose()
 
 	End Sub
 

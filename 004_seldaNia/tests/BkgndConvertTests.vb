@@ -206,14 +206,71 @@ Public Class BkgndConvertTests
         Assert.Equal(dX, dEndX, 0)
     End Sub
 
-    <Fact>
-    Public Sub TileSelectorSavesGreyTilesAsMap()
+    Private Sub StartTileStandIn()
         Dim myPortFinder As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         myPortFinder.Start()
         Dim iPort As Integer = CType(myPortFinder.LocalEndpoint, Net.IPEndPoint).Port
         myPortFinder.Stop()
         Global.TileServer.TileServer.StartServer(iPort)
         Net.WebRequest.DefaultWebProxy = New Net.WebProxy("127.0.0.1", iPort)
+    End Sub
+
+    ''' <summary>
+    ''' Abort stops the whole draw (no tile of the next rows is fetched); the next draw, for Save,
+    ''' fetches the rest and writes a JPEG-encoded OSMimage.jpg to the Temp folder.
+    ''' </summary>
+    <Fact>
+    Public Sub TileSelectorAbortStopsDrawAndSaveWritesJpeg()
+        StartTileStandIn()
+        SetConfigSetting("BINGBANDW", "0")
+        Dim sTiles As String = IO.Directory.CreateDirectory(IO.Path.Combine(GetMyDaldarixFolder(), "Temp", "MapCacheBing", "18")).FullName
+        'myConfigure clears "*.inf", which misses the .INF files on Linux; the counts below need none left
+        Array.ForEach(IO.Directory.GetFiles(sTiles, "*.INF"), Sub(x) IO.File.Delete(x))
+        Dim f As New frmBing
+        f.myConfigure(-41.29, 174.78, "Abort")
+        f.Show()
+        Dim sImage As String = IO.Path.Combine(GetTempFolder(), "OSMimage.jpg")
+        DeleteFile(sImage)
+        Dim myBar As Control = f.Controls.Find("myProgressBar", True)(0)
+        Dim lnkAbort As LinkLabel = CType(f.Controls.Find("lnkAbort", True)(0), LinkLabel)
+        Dim iAtAbort As Integer = 0
+        'the draw runs inside the test's pauses, so the abort link is clicked from a timer
+        Dim tmrAbort As New Timer With {.Interval = 50}
+        AddHandler tmrAbort.Tick, Sub()
+                                      iAtAbort = IO.Directory.GetFiles(sTiles, "*.INF").Length
+                                      If iAtAbort < 3 Then iAtAbort = 0 : Return
+                                      tmrAbort.Stop()
+                                      GetType(LinkLabel).GetMethod("OnLinkClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(lnkAbort, {New LinkLabelLinkClickedEventArgs(lnkAbort.Links(0))})
+                                  End Sub
+        tmrAbort.Start()
+        Dim dtEnd As Date = Now.AddSeconds(60)
+        Do Until (iAtAbort > 0 And Not myBar.Visible) Or Now > dtEnd
+            pauseForSecs(0.2)
+        Loop
+        tmrAbort.Stop()
+        Assert.Equal(iAtAbort, IO.Directory.GetFiles(sTiles, "*.INF").Length)
+        'Save is hidden on the form; a failed save's error box is closed from a timer
+        Dim tmrClose As New Timer With {.Interval = 300}
+        AddHandler tmrClose.Tick, Sub() Application.OpenForms.Cast(Of Form).Where(Function(x) x.Modal And x IsNot f).ToList.ForEach(Sub(x) x.Close())
+        tmrClose.Start()
+        Dim btnSave As Button = CType(f.Controls.Find("btnSave", True)(0), Button)
+        btnSave.Visible = True
+        btnSave.PerformClick()
+        dtEnd = Now.AddSeconds(60)
+        Do Until IO.File.Exists(sImage) Or Now > dtEnd
+            pauseForSecs(0.2)
+        Loop
+        tmrClose.Stop()
+        f.Close()
+        Assert.Equal(81, IO.Directory.GetFiles(sTiles, "*.INF").Length)
+        Array.ForEach(IO.Directory.GetFiles(sTiles, "*.INF"), Sub(x) IO.File.Delete(x))
+        Dim bImage() As Byte = IO.File.ReadAllBytes(sImage)
+        Assert.Equal({&HFF, &HD8}, {bImage(0), bImage(1)})
+    End Sub
+
+    <Fact>
+    Public Sub TileSelectorSavesGreyTilesAsMap()
+        StartTileStandIn()
         SetConfigSetting("BINGBANDW", "1")
         Dim f As New frmBing
         f.myConfigure(-41.29, 174.78, "Test")
