@@ -902,71 +902,74 @@ Public Class JFLtoGRP
         Dim iFPos As Integer
         Dim fStreamI As New System.IO.StreamReader(sJFL)
         Dim bChangeOfFeature As Boolean = False
-        Do
-            Dim sLine As String = fStreamI.ReadLine
-            If sLine Is Nothing Then Exit Do
-            ' This is the reader's buffered stream position, so progress runs ahead of the line
-            ' just read and moves in buffer-sized jumps.
-            iFPos = fStreamI.BaseStream.Position
-            Dim s As String = ""
-            Dim sFEATURECLASS As String = pelritoUtils.ExtractJSONfield("_CLASS", sLine)
-            Dim sWKT As String = pelritoUtils.ExtractJSONfield("_GEOM", sLine)
-            bChangeOfFeature = False
-            ' Lines missing either _GEOM or _CLASS write nothing but still report progress.
-            If sWKT <> "" And sFEATURECLASS <> "" Then
-                If sWKT.StartsWith("POLYGON") Then
-                    'AREA ENTITIES
-                    Dim pptsI As New List(Of pelritoMaths.dPT3d)
-                    pelritoMaths.WKTtoPTS(sWKT, pptsI)
-                    If _sStyleAttribute <> "" Then s = pelritoUtils.ExtractJSONfield(_sStyleAttribute, sLine)
-                    If _sAnnoFields <> "" Then DoFeatureAnnotate(pelritoMaths.PolyCentre(pptsI), sLine, _sAnnoFields)
-                    If _sAttribFields <> "" Then DoFeatureAttributes(sLine, _sAttribFields)
-                    mmWritePolyline(pptsI, s, True)
-                    _iEntNumber += 1
-                ElseIf sWKT.StartsWith("LINESTRING") Then
-                    'LINE ENTITIES
-                    Dim pptsI As New List(Of pelritoMaths.dPT3d)
-                    pelritoMaths.WKTtoPTS(sWKT, pptsI)
-                    If _sStyleAttribute <> "" Then s = pelritoUtils.ExtractJSONfield(_sStyleAttribute, sLine)
-                    If _sAnnoFields <> "" Then DoFeatureAnnotate(pptsI.First, sLine, _sAnnoFields)
-                    If _sAttribFields <> "" Then DoFeatureAttributes(sLine, _sAttribFields)
-                    mmWritePolyline(pptsI, s, False)
-                    _iEntNumber += 1
-                ElseIf sWKT.StartsWith("POINT") And sFEATURECLASS = "TEXT" Then
-                    'TEXT ENTITIES
-                    Dim pptI As pelritoMaths.dPT3d = pelritoMaths.WKTtoPT(sWKT)
-                    Dim sTEXTSTR As String = pelritoUtils.ExtractJSONfield("TEXTSTR", sLine)
-                    Dim sTEXTHGT As Double = pelritoUtils.ToDouble(pelritoUtils.ExtractJSONfield("TEXTHGT", sLine))
-                    Dim sTEXTROT As Double = pelritoUtils.ToDouble(pelritoUtils.ExtractJSONfield("TEXTROT", sLine))
-                    If sTEXTSTR <> "" Then
-                        ' TEXTROT is in degrees (the DXF's code 50); mmWriteText takes radians.
-                        mmWriteText(pptI, sTEXTSTR, sTEXTHGT, sTEXTROT * Math.PI / 180.0)
+        Try
+            Do
+                Dim sLine As String = fStreamI.ReadLine
+                If sLine Is Nothing Then Exit Do
+                ' This is the reader's buffered stream position, so progress runs ahead of the line
+                ' just read and moves in buffer-sized jumps.
+                iFPos = fStreamI.BaseStream.Position
+                Dim s As String = ""
+                Dim sFEATURECLASS As String = pelritoUtils.ExtractJSONfield("_CLASS", sLine)
+                Dim sWKT As String = pelritoUtils.ExtractJSONfield("_GEOM", sLine)
+                bChangeOfFeature = False
+                ' Lines missing either _GEOM or _CLASS write nothing but still report progress.
+                If sWKT <> "" And sFEATURECLASS <> "" Then
+                    If sWKT.StartsWith("POLYGON") Then
+                        'AREA ENTITIES
+                        Dim pptsI As New List(Of pelritoMaths.dPT3d)
+                        pelritoMaths.WKTtoPTS(sWKT, pptsI)
+                        If _sStyleAttribute <> "" Then s = pelritoUtils.ExtractJSONfield(_sStyleAttribute, sLine)
+                        If _sAnnoFields <> "" Then DoFeatureAnnotate(pelritoMaths.PolyCentre(pptsI), sLine, _sAnnoFields)
+                        If _sAttribFields <> "" Then DoFeatureAttributes(sLine, _sAttribFields)
+                        mmWritePolyline(pptsI, s, True)
+                        _iEntNumber += 1
+                    ElseIf sWKT.StartsWith("LINESTRING") Then
+                        'LINE ENTITIES
+                        Dim pptsI As New List(Of pelritoMaths.dPT3d)
+                        pelritoMaths.WKTtoPTS(sWKT, pptsI)
+                        If _sStyleAttribute <> "" Then s = pelritoUtils.ExtractJSONfield(_sStyleAttribute, sLine)
+                        If _sAnnoFields <> "" Then DoFeatureAnnotate(pptsI.First, sLine, _sAnnoFields)
+                        If _sAttribFields <> "" Then DoFeatureAttributes(sLine, _sAttribFields)
+                        mmWritePolyline(pptsI, s, False)
+                        _iEntNumber += 1
+                    ElseIf sWKT.StartsWith("POINT") And sFEATURECLASS = "TEXT" Then
+                        'TEXT ENTITIES
+                        Dim pptI As pelritoMaths.dPT3d = pelritoMaths.WKTtoPT(sWKT)
+                        Dim sTEXTSTR As String = pelritoUtils.ExtractJSONfield("TEXTSTR", sLine)
+                        Dim sTEXTHGT As Double = pelritoUtils.ToDouble(pelritoUtils.ExtractJSONfield("TEXTHGT", sLine))
+                        Dim sTEXTROT As Double = pelritoUtils.ToDouble(pelritoUtils.ExtractJSONfield("TEXTROT", sLine))
+                        If sTEXTSTR <> "" Then
+                            ' TEXTROT is in degrees (the DXF's code 50); mmWriteText takes radians.
+                            mmWriteText(pptI, sTEXTSTR, sTEXTHGT, sTEXTROT * Math.PI / 180.0)
+                        End If
+                    ElseIf sWKT.StartsWith("POINT") Then
+                        ' A plain point is written as a one-node polyline, so it takes a style, an ID
+                        ' and an attribute row like lines do.
+                        Dim pptsI As New List(Of pelritoMaths.dPT3d)
+                        pptsI.Add(pelritoMaths.WKTtoPT(sWKT))
+                        If _sStyleAttribute <> "" Then s = pelritoUtils.ExtractJSONfield(_sStyleAttribute, sLine)
+                        If _sAnnoFields <> "" Then DoFeatureAnnotate(pptsI.First, sLine, _sAnnoFields)
+                        If _sAttribFields <> "" Then DoFeatureAttributes(sLine, _sAttribFields)
+                        mmWritePolyline(pptsI, s, False)
+                        _iEntNumber += 1
                     End If
-                ElseIf sWKT.StartsWith("POINT") Then
-                    ' A plain point is written as a one-node polyline, so it takes a style, an ID
-                    ' and an attribute row like lines do.
-                    Dim pptsI As New List(Of pelritoMaths.dPT3d)
-                    pptsI.Add(pelritoMaths.WKTtoPT(sWKT))
-                    If _sStyleAttribute <> "" Then s = pelritoUtils.ExtractJSONfield(_sStyleAttribute, sLine)
-                    If _sAnnoFields <> "" Then DoFeatureAnnotate(pptsI.First, sLine, _sAnnoFields)
-                    If _sAttribFields <> "" Then DoFeatureAttributes(sLine, _sAttribFields)
-                    mmWritePolyline(pptsI, s, False)
-                    _iEntNumber += 1
                 End If
-            End If
-            FireProgress(iFPos, iFileLen)
-            bChangeOfFeature = True
+                FireProgress(iFPos, iFileLen)
+                bChangeOfFeature = True
 
-        Loop
-        '************************************
-        '************************************
-        If Not _sw Is Nothing Then _sw.Close() : _sw = Nothing
-        If Not _br Is Nothing Then _br.Close() : _br = Nothing
-        If Not _fin Is Nothing Then _fin.Close() : _fin = Nothing
-        _scurrFileNum = "" : _scurrFileType = ""
-        If Not _srLAY Is Nothing Then _srLAY.Close() : _srLAY = Nothing
+            Loop
+        Finally
+            '************************************
+            '************************************
+            If Not _sw Is Nothing Then _sw.Close() : _sw = Nothing
+            If Not _br Is Nothing Then _br.Close() : _br = Nothing
+            If Not _fin Is Nothing Then _fin.Close() : _fin = Nothing
+            _scurrFileNum = "" : _scurrFileType = ""
+            If Not _srLAY Is Nothing Then _srLAY.Close() : _srLAY = Nothing
 
-        fStreamI.Close()
+            fStreamI.Close()
+        End Try
         '************************************
         '************************************
         If _bSplitIntoFolders = False Then
