@@ -17,7 +17,7 @@ export LD_LIBRARY_PATH="$PWD/stubs/spatialite/bin${LD_LIBRARY_PATH:+:$LD_LIBRARY
 TESTHOME=$(mktemp -d)
 export NUGET_PACKAGES="${NUGET_PACKAGES:-$HOME/.nuget/packages}"
 HOME="$TESTHOME" DOTNET_CLI_HOME="$HOME" \
-  xvfb-run -a -s "-screen 0 1280x1024x24" dotnet test GisSuite.slnx --no-build -nologo -m:1 | tee "$TESTHOME/test.log"
+  xvfb-run -a -s "-screen 0 1280x1024x24 -noreset" dotnet test GisSuite.slnx --no-build -nologo -m:1 | tee "$TESTHOME/test.log"
 rc=${PIPESTATUS[0]}
 sort -u "$TESTHOME/test.log" | awk '/ - Failed: /{gsub(",","");p+=$6;f+=$4} END{printf "%d passed, %d failed\n",p,f}'
 exit $rc
