@@ -50,11 +50,11 @@ Public Class frmExternalQueryRunner
             ' zip.
             ZippyFile.AddFile(sJFL, "\")
             ZippyFile.Save()
-            ZippyFile.Dispose()
             Return True
         Catch
-            If Not ZippyFile Is Nothing Then ZippyFile.Dispose()
             Return False
+        Finally
+            If Not ZippyFile Is Nothing Then ZippyFile.Dispose()
         End Try
     End Function
     Private Function UnZipFile(ByVal sZIP As String) As Boolean
@@ -72,17 +72,14 @@ Public Class frmExternalQueryRunner
                 Dim sTarget As String = Path.GetFullPath(Path.Combine(sBase, sEntryName))
                 ' Every entry is checked before anything is extracted, so one entry that resolves
                 ' outside the zip's folder returns False with no files written.
-                If Not sTarget.StartsWith(sBase, StringComparison.OrdinalIgnoreCase) Then
-                    ZippyFile.Dispose()
-                    Return False
-                End If
+                If Not sTarget.StartsWith(sBase, StringComparison.OrdinalIgnoreCase) Then Return False
             Next
             ZippyFile.ExtractAll(Path.GetDirectoryName(sZIP), ExtractExistingFileAction.OverwriteSilently)
-            ZippyFile.Dispose()
             Return True
         Catch
-            If Not ZippyFile Is Nothing Then ZippyFile.Dispose()
             Return False
+        Finally
+            If Not ZippyFile Is Nothing Then ZippyFile.Dispose()
         End Try
     End Function
     Private Function FTPsend(ByVal sZIP As String, ByVal sRecipient As String) As Boolean
