@@ -156,12 +156,10 @@ Public Class pelritoDBaccess
                         Return _readerLITE.GetInt32(iInx).ToString
                     End If
 
-                    Dim s As String = _readerLITE.GetString(iInx)
-                    Return s
+                    Return _readerLITE.GetString(iInx)
                 Catch ex As Exception
                     Try
-                        Dim s As String = _readerLITE.GetValue(iInx).ToString
-                        Return s
+                        Return _readerLITE.GetValue(iInx).ToString
                     Catch ex1 As Exception
                         Return ""
                     End Try
@@ -170,8 +168,7 @@ Public Class pelritoDBaccess
             Else
 
                 Try
-                    Dim v As Object = _reader.GetValue(iInx)
-                    Return v.ToString
+                    Return _reader.GetValue(iInx).ToString
                 Catch ex As Exception
                     Return ""
                 End Try
