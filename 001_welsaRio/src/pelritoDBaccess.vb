@@ -1257,7 +1257,7 @@ Public Class pelritoDBaccess
             Dim i As Int32 = 0
             If _pelritoCN.HasRows Then
                 While _pelritoCN.Read
-                    sItem = _pelritoCN.GetString(0).ToString
+                    sItem = _pelritoCN.GetString(0)
                     If sItem <> "" Then
                         sList &= "'" & Replace(sItem, "'", "''") & "',"
                     End If
@@ -1323,7 +1323,7 @@ Public Class pelritoDBaccess
                 While _pelritoCN.Read()
                     Dim iPtr As Int32 = 2 '..where does the first geom field start (without FOID?)
 
-                    Dim sFoid As String = "_FOID:""" & _pelritoCN.GetString(0).ToString & """"
+                    Dim sFoid As String = "_FOID:""" & _pelritoCN.GetString(0) & """"
 
                     sGeom = "_GEOM:""" & DBtoWKT(sGeomFormat, _pelritoCN.GetString(1), _pelritoCN.GetString(2), iPtr) & """"
 
