@@ -1140,7 +1140,7 @@ Public Class pelritoDBaccess
     Public Function Query(sSQL As String) As String
         '.. intended for generic requests that returns within a couple of values.
         Dim sSrc As System.Text.StringBuilder = New System.Text.StringBuilder
-        Dim iBUILDER As Int32 = -1
+        Dim iFieldCount As Int32 = -1
         Dim iPROGRESS As Int32 = 0
 
         If _bConnectionKeptOpen = False Then
@@ -1166,9 +1166,9 @@ Public Class pelritoDBaccess
                 While _pelritoCN.Read
 
                     iPROGRESS = 3
-                    iBUILDER = _pelritoCN.FieldCount()
+                    iFieldCount = _pelritoCN.FieldCount()
                     iPROGRESS = 4
-                    For iLoop = 0 To iBUILDER - 1
+                    For iLoop = 0 To iFieldCount - 1
                         iPROGRESS = 5
                         Try
                             iPROGRESS = 6
