@@ -1735,7 +1735,7 @@ Public Class pelritoDBaccess
         '.. for each row, query the RECIEVED number of rows if the job was marked as Recieved
 
         Dim sCnt As String, sRcvdCount As String
-        Dim iBLANK As Int32
+        Dim iFeatureCount As Int32
         Dim lstCNT As New List(Of String)
 
         For Each joblet In lst
@@ -1756,10 +1756,10 @@ Public Class pelritoDBaccess
                     sCnt &= " AND class=" & sqlTextDelim(sFOI)
                 End If
             End If
-            iBLANK = _pelritoCN.ExecuteScalar(sCnt)
+            iFeatureCount = _pelritoCN.ExecuteScalar(sCnt)
 
-            Console.WriteLine(joblet & "=" & iBLANK)
-            joblet = joblet & "," & iBLANK
+            Console.WriteLine(joblet & "=" & iFeatureCount)
+            joblet = joblet & "," & iFeatureCount
             lstCNT.Add(joblet)
         Next
 
