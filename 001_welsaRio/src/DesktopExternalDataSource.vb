@@ -1088,21 +1088,21 @@ Public Class DesktopExternalDataSource
         Dim clsDB As welsaRioSourceDefinition
         Dim clsSQLite As pelritoDBaccess
         Dim sSQL As String
-        Dim sLookup As String
+        Dim sGeomType As String
         Dim iNos As Integer
         iNos = 0
         clsDB = LoadIndividualDataSource(clsQuery.sDataSource)
         clsSQLite = New pelritoDBaccess(clsDB.sSourceFile)
         sSQL = clsQuery.sQuery
-        sLookup = "WKT"
+        sGeomType = "WKT"
         If clsDB.sSourceGeometry.Contains(",") Then
             If clsDB.sSourceGeometry.Contains("Lat") Then
-                sLookup = "LAT,LNG"
+                sGeomType = "LAT,LNG"
             Else
-                sLookup = "E,N"
+                sGeomType = "E,N"
             End If
         End If
-        iNos = clsSQLite.RebuildJFLfromDBquery(sJFL, sSQL, clsDB.sClass, sLookup)
+        iNos = clsSQLite.RebuildJFLfromDBquery(sJFL, sSQL, clsDB.sClass, sGeomType)
         Return iNos
     End Function
     Private Function SetJobIDasSent(ByVal sDataSource As String, ByVal sJobID As String) As Boolean
