@@ -1362,7 +1362,7 @@ Public Class DesktopExternalDataSource
         ' foid cant be null - linked records - must have a dummy parent and a child-offset guid
         ' for all other sources if a fixed terminator is defined in the registry setting VALIDATEFOIDFIELD
         ' all blank foids will be updated with that terminator  - normally '00'
-        Dim sSQL As String
+        Dim sResults As String
         Dim iNewFOIDs As Integer
         Dim sUniqueGUID As String
         Dim sFOIDwithNoGUIDSql As String
@@ -1371,8 +1371,8 @@ Public Class DesktopExternalDataSource
             Exit Sub
         End If
         sFOIDwithNoGUIDSql = "SELECT Count(*) FROM " & sSourceTable & " WHERE " & sFOIDField & " IS NULL"
-        sSQL = SimpleQueryWithResults(sSourceName, sFOIDwithNoGUIDSql)
-        iNewFOIDs = getCSVFieldI(1, sSQL, ":")
+        sResults = SimpleQueryWithResults(sSourceName, sFOIDwithNoGUIDSql)
+        iNewFOIDs = getCSVFieldI(1, sResults, ":")
         If iNewFOIDs > 0 Then
             Dim sUpdate As String
             sUpdate = "UPDATE " & sSourceTable & " SET " & sFOIDField & "=" & sUniqueGUID & " WHERE " & sFOIDField & " IS NULL"
