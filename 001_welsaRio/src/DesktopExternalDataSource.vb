@@ -402,12 +402,12 @@ Public Class DesktopExternalDataSource
 
     End Sub
     Public Sub RemoveDeletes(ByVal sClass As String)
-        Dim sTable As String
+        Dim sSelect As String
         Dim sSQL As String
         Dim sResults As String
-        sTable = "SELECT * FROM <TABLE> WHERE deleteflag=" & pelritoUtils.sqlTextDelim("yes")
+        sSelect = "SELECT * FROM <TABLE> WHERE deleteflag=" & pelritoUtils.sqlTextDelim("yes")
         sSQL = "DELETE FROM <TABLE> WHERE deleteflag=" & pelritoUtils.sqlTextDelim("yes")
-        sResults = SimpleQueryWithResults(sClass, sTable)
+        sResults = SimpleQueryWithResults(sClass, sSelect)
         If sResults <> "" Then
             LogDeleteResults(sResults)
             SimpleQueryWithResults(sClass, sSQL)
