@@ -1275,7 +1275,7 @@ Public Class DesktopExternalDataSource
                 sAge = CInt(System.DateTime.Today.Subtract(dtDate).TotalDays)
                 sJSON = ReplaceJSONfield("Age", sAge.ToString, sJSON)
                 sPERIOD = CalcPeriod(dtDate)
-                sJSON = ReplaceJSONfield("Period", sPERIOD.ToString, sJSON)
+                sJSON = ReplaceJSONfield("Period", sPERIOD, sJSON)
                 oInFile.WriteLine(sJSON)
             Next
             oInFile.Close()
