@@ -2492,8 +2492,8 @@ skipfield:
                 If sLIneLOG Is Nothing Then Exit Do
                 sTimeStamp = getCSVField(0, sLIneLOG, ",")
                 ' Fields 2 and 3 are decimal degrees, and field 0 is kept as the timestamp text.
-                dLatitude = CDbl(getCSVFieldN(2, sLIneLOG, ","))
-                dLongitude = CDbl(getCSVFieldN(3, sLIneLOG, ","))
+                dLatitude = getCSVFieldN(2, sLIneLOG, ",")
+                dLongitude = getCSVFieldN(3, sLIneLOG, ",")
                 Dim Easting, Northing, Elevation As Double
                 Easting = 0
                 Northing = 0
