@@ -2640,12 +2640,12 @@ skipfield:
     Private Sub ExportLogPoint(ByVal sw As StreamWriter, ByRef myCoordSys As pelritoDesktopCoordSys.DesktopCoordSysConverter, ByVal slat As String, ByVal slon As String, ByVal stime As String)
 
 
-        Dim dLat As Double
-        Dim dLng As Double
+        Dim dEasting As Double
+        Dim dNorthing As Double
         Dim dElev As Double
         Dim sresult As String
         ' Altitude is fixed at 50 for the projection.
-        myCoordSys.LatLngAlttoENZ(ToDouble(slat), ToDouble(slon), 50, dLat, dLng, dElev)
+        myCoordSys.LatLngAlttoENZ(ToDouble(slat), ToDouble(slon), 50, dEasting, dNorthing, dElev)
         ' Only the time after "T" is kept, with "Z" and colons removed. Example: "T18:37:26Z"
         ' gives "183726".
         stime = getCSVField(1, stime, "T").Replace("Z", "").Replace(":", "")
@@ -2668,7 +2668,7 @@ skipfield:
         sresult = sresult & ",1,99,5.5,50,M,56.05,M,,*7E" 'check sums ar4 not correct, but output is consistent with that expected by the M10
 
         ' Three projected values are appended after the checksum field.
-        sresult = sresult & "," & dLat.ToString("0.000") & "," & dLng.ToString("0.000") & "," & dElev.ToString("0.000")
+        sresult = sresult & "," & dEasting.ToString("0.000") & "," & dNorthing.ToString("0.000") & "," & dElev.ToString("0.000")
 
         sw.WriteLine(sresult)
 
