@@ -1151,25 +1151,25 @@ skipfield:
                 ElseIf sResultField.StartsWith("LINESTRING") Then
                     Dim dLINEpoints As List(Of pelritoMaths.dPT3d)
                     Dim dresult As Double
-                    Dim dLATresult As Double
                     Dim dLNGresult As Double
+                    Dim dLATresult As Double
                     Dim count As Integer
 
                     dLINEpoints = New List(Of pelritoMaths.dPT3d)
                     count = pelritoMaths.WKTtoPTS(sResultField, dLINEpoints)
                     sGeom = ""
                     For Each dPT In dLINEpoints
-                        dLNGresult = 0
                         dLATresult = 0
-                        myCoordSys.ENZtoLatLngAlt(dPT.X, dPT.Y, dPT.Z, dLNGresult, dLATresult, dresult)
-                        sGeom = sGeom & dLATresult.ToString("0.000000") & "," & dLNGresult.ToString("0.000000") & ",0 " & Environment.NewLine
+                        dLNGresult = 0
+                        myCoordSys.ENZtoLatLngAlt(dPT.X, dPT.Y, dPT.Z, dLATresult, dLNGresult, dresult)
+                        sGeom = sGeom & dLNGresult.ToString("0.000000") & "," & dLATresult.ToString("0.000000") & ",0 " & Environment.NewLine
                     Next
                     sGeomType = "LineString"
                 ElseIf sResultField.StartsWith("POLYGON") Then
                     Dim dLineSpoints As List(Of pelritoMaths.dPT3d)
                     Dim dresult As Double
-                    Dim dLATresult As Double
                     Dim dLNGresult As Double
+                    Dim dLATresult As Double
                     Dim count As Integer
 
                     dLineSpoints = New List(Of pelritoMaths.dPT3d)
@@ -1178,10 +1178,10 @@ skipfield:
                     sEndOuterBoundary = "</LinearRing>" & Environment.NewLine & "</outerBoundaryIs>" & Environment.NewLine
                     sGeom = ""
                     For Each dPT In dLineSpoints
-                        dLNGresult = 0
                         dLATresult = 0
-                        myCoordSys.ENZtoLatLngAlt(dPT.X, dPT.Y, dPT.Z, dLNGresult, dLATresult, dresult)
-                        sGeom = sGeom & dLATresult.ToString("0.000000") & "," & dLNGresult.ToString("0.000000") & ",0 " & Environment.NewLine
+                        dLNGresult = 0
+                        myCoordSys.ENZtoLatLngAlt(dPT.X, dPT.Y, dPT.Z, dLATresult, dLNGresult, dresult)
+                        sGeom = sGeom & dLNGresult.ToString("0.000000") & "," & dLATresult.ToString("0.000000") & ",0 " & Environment.NewLine
                     Next
                     sGeomType = "Polygon"
                 End If
