@@ -1948,7 +1948,7 @@ skipfield:
 
     Private Function ProcessSingleRecord2(ByVal sClass As String, ByVal sGEOM As String, ByVal sJSON As String, ByRef iDBEntitiyNumber As Integer) As String
         Dim dPt1 As pelritoMaths.dPT3d
-        Dim residual As Integer
+        Dim iMid As Integer
         ' These Static locals keep the DXF templates for the life of this instance once loaded.
         ' Changes to the template files are not picked up until a new instance is used.
         Static sPointInsert As String = ""
@@ -1985,12 +1985,12 @@ skipfield:
                 If sGEOM.StartsWith("POLYGON") Then bClosed = True
                 sDXFEntity = sDXFEntity & WriteDXFPoly(sPolyLineDef, sVertexDef, sTextInsert, iDBEntitiyNumber, pts1, strID, sClass, sJSON, bClosed)
                 'calculate annotate location of midpoint
-                residual = Int(pts1.Count / 2)
+                iMid = Int(pts1.Count / 2)
                 ' The annotation goes at the midpoint of a middle segment. With 4 points the index
                 ' is 2, so segment 2–3 is used. With 2 points the index is 1, which is the last
                 ' index, so it steps back to segment 0–1. Z comes from the first point.
-                If residual = pts1.Count - 1 Then residual = residual - 1
-                dPt1 = New pelritoMaths.dPT3d((pts1.Item(residual).X + pts1.Item(residual + 1).X) / 2, (pts1.Item(residual).Y + pts1.Item(residual + 1).Y) / 2, pts1.First.Z)
+                If iMid = pts1.Count - 1 Then iMid = iMid - 1
+                dPt1 = New pelritoMaths.dPT3d((pts1.Item(iMid).X + pts1.Item(iMid + 1).X) / 2, (pts1.Item(iMid).Y + pts1.Item(iMid + 1).Y) / 2, pts1.First.Z)
                 sDXFEntity = sDXFEntity & WriteDXFAnnotatePoint(sTextInsert, iDBEntitiyNumber, dPt1.X, dPt1.Y, dPt1.Z, strID, sClass, sJSON)
             End If
         End If
