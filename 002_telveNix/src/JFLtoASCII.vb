@@ -958,7 +958,7 @@ skipfield:
         sWKT = ""
         ' The line is lower-cased so the keyword tests ignore case.
         sLine = sLine.Trim.ToLower
-        Dim lowestnumber As Integer
+        Dim iCount As Integer
         Dim regionPoints As List(Of pelritoMaths.dPT3d)
         If sLine.StartsWith("region") Then
             'Region (4,5,10)
@@ -969,11 +969,11 @@ skipfield:
             '    Pen (1,2,255)
             '    Brush (3,8388607,16777215, 0, 0)
             regionPoints = New List(Of pelritoMaths.dPT3d)
-            lowestnumber = pelritoUtils.getCSVFieldI(1, sLine, " ")
-            If lowestnumber < 1 Then lowestnumber = 1
+            iCount = pelritoUtils.getCSVFieldI(1, sLine, " ")
+            If iCount < 1 Then iCount = 1
             ' The region count is the number of rings, and each ring starts with its own point
             ' count. All rings are joined into one point list, and at least one ring is read.
-            For I = 0 To lowestnumber - 1
+            For I = 0 To iCount - 1
                 sLine = srMIF.ReadLine()
                 iPoints = pelritoUtils.ToInt(sLine.Trim())
                 For J = 0 To iPoints - 1
@@ -992,9 +992,9 @@ skipfield:
             Dim plinePoints As List(Of pelritoMaths.dPT3d)
             plinePoints = New List(Of pelritoMaths.dPT3d)
             ' Example: "pline 4" means four coordinate lines follow.
-            lowestnumber = pelritoUtils.getCSVFieldI(1, sLine, " ")
+            iCount = pelritoUtils.getCSVFieldI(1, sLine, " ")
 
-            For J = 0 To lowestnumber - 1
+            For J = 0 To iCount - 1
                 sLine = srMIF.ReadLine().Trim()
                 plinePoints.Add(New pelritoMaths.dPT3d(pelritoUtils.getCSVFieldN(0, sLine, " "), pelritoUtils.getCSVFieldN(1, sLine, " "), 0))
             Next
