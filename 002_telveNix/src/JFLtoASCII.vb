@@ -859,7 +859,7 @@ skipfield:
         Dim JFLClasses As List(Of ExportHelper.ClassSummaryType)
         Dim JFLclass As ExportHelper.ClassSummaryType
         Dim srJFL As StreamReader = Nothing
-        Dim ClassDemo As List(Of ExportHelper.FieldDefEntry)
+        Dim ClassFields As List(Of ExportHelper.FieldDefEntry)
         Dim bHeaderRead As Boolean
         Dim sLine As String
         Dim srMID As StreamWriter = Nothing
@@ -877,7 +877,7 @@ skipfield:
         Try
             srJFL = New StreamReader(sJFL)
             For Each JFLclass In JFLClasses
-                ClassDemo = New List(Of ExportHelper.FieldDefEntry)
+                ClassFields = New List(Of ExportHelper.FieldDefEntry)
                 bHeaderRead = False
                 srJFL.BaseStream.Seek(0, SeekOrigin.Begin)
                 ' Existing files named after the class are overwritten.
@@ -891,12 +891,12 @@ skipfield:
                         If bHeaderRead = False Then
                             ' The header is written at the first record of the class, from that
                             ' class's form definition.
-                            _myExportHelper.LoadFormDefinition(sClass, ClassDemo)
-                            sOutHeader = OutputMIFheaderFromJSON(ClassDemo)
+                            _myExportHelper.LoadFormDefinition(sClass, ClassFields)
+                            sOutHeader = OutputMIFheaderFromJSON(ClassFields)
                             srMIF.WriteLine(sOutHeader)
                             bHeaderRead = True
                         End If
-                        sOutMID = ConvertSingleLineJSONtoMID(sLine, ClassDemo)
+                        sOutMID = ConvertSingleLineJSONtoMID(sLine, ClassFields)
                         srMID.WriteLine(sOutMID)
                         sOutMIF = ConvertSingleLineJSONtoMIF(ExtractJSONfield("_GEOM", sLine))
                         srMIF.WriteLine(sOutMIF)
