@@ -1021,7 +1021,7 @@ skipfield:
         Dim sOutJson As String
         Dim sGEOM As String
         Dim sFilename As String
-        Dim sClass As String
+        Dim sFOID As String
         Dim sStyle As String
         Dim bReadingHeader, bReadingData As Boolean
         Dim MIDheader As List(Of ExportHelper.FieldDefEntry)
@@ -1068,7 +1068,7 @@ skipfield:
                     MIDheader.Add(New ExportHelper.FieldDefEntry(sResult, "", 0, 0)) ' fieldname, fieldtype, length and decimals
                 ElseIf bReadingData Then
                     'Read MIF - Now convert to JSON
-                    sClass = ""
+                    sFOID = ""
                     Dim oGeom As Object = ReadMIFgeom(sLineMIF, srMIF)
                     ' A MID line is read only when a geometry was recognised, so MID and MIF must
                     ' hold the same objects in the same order. Style lines such as Pen and Brush
@@ -1076,19 +1076,19 @@ skipfield:
                     If oGeom <> "" Then
                         sLIneMID = srMID.ReadLine
                         If sLIneMID IsNot Nothing Then
-                            sOutJson = ConvertSingleLineMIDtoJSON(MIDheader, sLIneMID, sClass)
+                            sOutJson = ConvertSingleLineMIDtoJSON(MIDheader, sLIneMID, sFOID)
                             sStyle = ExportHelper.FindAppropiateStyle(sFilename)
 
                             ' The FOID comes from the MID record when it has one. Otherwise the
                             ' generated counter is used, and it moves on only when used.
-                            If sClass = "" Then
-                                sClass = iFOID.ToString
+                            If sFOID = "" Then
+                                sFOID = iFOID.ToString
                                 iFOID += 1
                             End If
                             ' The class is always "PC", and ".000" is removed from the geometry.
                             ' Example: POINT(1000.000 2000.000) becomes POINT(1000 2000). The style
                             ' and the MID values follow.
-                            swJFL.WriteLine("{" & ExportHelper.mkJSONpair("_CLASS", "PC") & "," & ExportHelper.mkJSONpair("_FOID", sClass) & "," & ExportHelper.mkJSONpair("_GEOM", oGeom.Replace(".000", "")) & "," & ExportHelper.mkJSONpair("_STYLE", sStyle) & IIf(sOutJson = "", "", "," & sOutJson) & "},")
+                            swJFL.WriteLine("{" & ExportHelper.mkJSONpair("_CLASS", "PC") & "," & ExportHelper.mkJSONpair("_FOID", sFOID) & "," & ExportHelper.mkJSONpair("_GEOM", oGeom.Replace(".000", "")) & "," & ExportHelper.mkJSONpair("_STYLE", sStyle) & IIf(sOutJson = "", "", "," & sOutJson) & "},")
                         End If
                     End If
                 End If
