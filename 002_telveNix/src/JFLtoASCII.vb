@@ -716,10 +716,8 @@ skipfield:
     ''' </summary>
     Private Function ConverttoYYYYMMDD(ByVal sFieldVal As String) As String
         'field is given as MM/dd/yyyy converted to yyyyMMdd 
-        Dim sNewField As String
         If sFieldVal.Length < 10 Then Return ""
-        sNewField = sFieldVal.Substring(6, 4) & sFieldVal.Substring(3, 2) & sFieldVal.Substring(0, 2)
-        Return sNewField
+        Return sFieldVal.Substring(6, 4) & sFieldVal.Substring(3, 2) & sFieldVal.Substring(0, 2)
     End Function
 
     Private Function ConvertSingleLineJSONtoMID(ByVal sJSON As String, ByVal myATP As List(Of ExportHelper.FieldDefEntry)) As String ' Helper function to parse a CSV record for JSON output
