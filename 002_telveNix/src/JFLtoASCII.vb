@@ -657,7 +657,6 @@ skipfield:
             Dim sFieldValue As String
             Dim sFieldTemplate As String
             Dim sPlaceOrderHolders As String
-            Dim sArrayField As String
             Const iMaxPole As Integer = 9
             iMode = 1
             srJFL = New StreamReader(sJFL)
@@ -675,8 +674,7 @@ skipfield:
                         If sBlockClass = "Pole" Then
                             ' Pole records fill numbered placeholders in file order: the second
                             ' Pole fills {name_2}.
-                            sArrayField = "{" & sFieldName & "_" & iField & "}" 'for array entries {field_1}
-                            sFieldTemplate = sArrayField
+                            sFieldTemplate = "{" & sFieldName & "_" & iField & "}" 'for array entries {field_1}
                         End If
                         sFieldValue = ExtractJSONfield(sFieldName, sJFLline)
                         ' Replace changes every copy of a placeholder. So the first record holding
