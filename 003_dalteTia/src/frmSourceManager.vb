@@ -207,9 +207,6 @@ Public Class frmSourceManager
     Private Function SelectFile(ByVal d As FileDialog, ByVal sTitle As String, ByVal sInitFolder As String, ByVal sDefault As String, _
                           ByVal sFilter As String, _
                           ByVal bAsSave As Boolean) As String
-        'Initialising returns
-        Dim sPath As String
-
         d.FileName = sDefault
         d.Filter = sFilter
         d.InitialDirectory = sInitFolder
@@ -219,8 +216,7 @@ Public Class frmSourceManager
         ' caller gets back its current text.
         d.ShowDialog()
 
-        sPath = d.FileName
-        Return sPath
+        Return d.FileName
     End Function
 
     Private Sub btnSelect_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSelect.Click
