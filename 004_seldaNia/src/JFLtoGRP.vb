@@ -584,16 +584,16 @@ Public Class JFLtoGRP
         Dim fgrp As New System.IO.FileStream(sGRP, IO.FileMode.OpenOrCreate, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
         Dim sw As New System.IO.BinaryWriter(fgrp)
         Dim br As New System.IO.BinaryReader(fgrp)
-        Dim PMPg As New pmpGroup(br)
+        Dim pgSummary As New pmpGroup(br)
         Dim pgRow As New pmpGroup()
         ' A new GRP file starts with a summary record whose extent is inverted, so the first row
         ' always replaces it.
-        If PMPg.GRPtype = 99 Then
-            PMPg.dptMin.dX = 9999999999 : PMPg.dptMin.dY = 9999999999
-            PMPg.dptMax.dX = -9999999999 : PMPg.dptMax.dY = -9999999999
-            PMPg.GRPtype = 0
-            PMPg.sName = ""
-            PMPg.write(sw)
+        If pgSummary.GRPtype = 99 Then
+            pgSummary.dptMin.dX = 9999999999 : pgSummary.dptMin.dY = 9999999999
+            pgSummary.dptMax.dX = -9999999999 : pgSummary.dptMax.dY = -9999999999
+            pgSummary.GRPtype = 0
+            pgSummary.sName = ""
+            pgSummary.write(sw)
         End If
         ' The trailing nulls end the name when it is read back, because the reader stops at the
         ' first null.
@@ -604,15 +604,15 @@ Public Class JFLtoGRP
         sw.Seek(0, IO.SeekOrigin.End)
         pgRow.write(sw)
         sw.Seek(0, IO.SeekOrigin.Begin)
-        If pgRow.dptMin.dX < PMPg.dptMin.dX Then PMPg.dptMin.dX = pgRow.dptMin.dX
-        If pgRow.dptMin.dY < PMPg.dptMin.dY Then PMPg.dptMin.dY = pgRow.dptMin.dY
+        If pgRow.dptMin.dX < pgSummary.dptMin.dX Then pgSummary.dptMin.dX = pgRow.dptMin.dX
+        If pgRow.dptMin.dY < pgSummary.dptMin.dY Then pgSummary.dptMin.dY = pgRow.dptMin.dY
 
-        If pgRow.dptMax.dX > PMPg.dptMax.dX Then PMPg.dptMax.dX = pgRow.dptMax.dX
-        If pgRow.dptMax.dY > PMPg.dptMax.dY Then PMPg.dptMax.dY = pgRow.dptMax.dY
+        If pgRow.dptMax.dX > pgSummary.dptMax.dX Then pgSummary.dptMax.dX = pgRow.dptMax.dX
+        If pgRow.dptMax.dY > pgSummary.dptMax.dY Then pgSummary.dptMax.dY = pgRow.dptMax.dY
 
         ' The summary record at offset 0 is rewritten after every row so it always holds the union
         ' extent.
-        PMPg.write(sw)
+        pgSummary.write(sw)
         sw.Close() : br.Close() : fgrp.Close()
     End Sub
 
