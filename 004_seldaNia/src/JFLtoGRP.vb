@@ -937,11 +937,11 @@ Public Class JFLtoGRP
                         'TEXT ENTITIES
                         Dim pptI As pelritoMaths.dPT3d = pelritoMaths.WKTtoPT(sWKT)
                         Dim sTEXTSTR As String = pelritoUtils.ExtractJSONfield("TEXTSTR", sLine)
-                        Dim sTEXTHGT As Double = pelritoUtils.ToDouble(pelritoUtils.ExtractJSONfield("TEXTHGT", sLine))
-                        Dim sTEXTROT As Double = pelritoUtils.ToDouble(pelritoUtils.ExtractJSONfield("TEXTROT", sLine))
+                        Dim dTEXTHGT As Double = pelritoUtils.ToDouble(pelritoUtils.ExtractJSONfield("TEXTHGT", sLine))
+                        Dim dTEXTROT As Double = pelritoUtils.ToDouble(pelritoUtils.ExtractJSONfield("TEXTROT", sLine))
                         If sTEXTSTR <> "" Then
                             ' TEXTROT is in degrees (the DXF's code 50); mmWriteText takes radians.
-                            mmWriteText(pptI, sTEXTSTR, sTEXTHGT, sTEXTROT * Math.PI / 180.0)
+                            mmWriteText(pptI, sTEXTSTR, dTEXTHGT, dTEXTROT * Math.PI / 180.0)
                         End If
                     ElseIf sWKT.StartsWith("POINT") Then
                         ' A plain point is written as a one-node polyline, so it takes a style, an ID
