@@ -869,8 +869,8 @@ Public Class JFLtoGRP
     Private Sub FireProgress(ByVal iFPos As Integer, ByVal iFileLen As Integer)
         ' Gives a percentage of bytes consumed. The caller only reaches this after a line was
         ' read, so an empty file never divides by zero.
-        Dim iPC As Double = (iFPos / iFileLen) * 100
-        RaiseEvent eProgress(Int(iPC))
+        Dim dPC As Double = (iFPos / iFileLen) * 100
+        RaiseEvent eProgress(Int(dPC))
     End Sub
     Public Sub ConvertJFLtoGRP(ByVal sJFL As String, ByVal sGRP As String, ByVal sStyleFile As String)
         _sExportFolder = IO.Path.GetDirectoryName(sGRP)
