@@ -100,8 +100,8 @@ namespace WorkflowSample
         private void RunWorkflow()
         {
             DiffCorr.tgaCorrectProcessingMethod sProcessing;
-            sProcessing = (DiffCorr.tgaCorrectProcessingMethod)Math.Pow(2, 0);
-            sProcessing = 0;
+            sProcessing = DiffCorr.tgaCorrectProcessingMethod.tgaCorrectHStar;
+            sProcessing = DiffCorr.tgaCorrectProcessingMethod.tgaCorrectStandard;
             
             string sSourceFolder = _workingFolder + @"\Source Files";
             string[] roverFiles = Directory.GetFiles(sSourceFolder, "*.SSF");
